@@ -25,10 +25,10 @@ Friend Class clsB4meMod
         Get
             ' Every mod has its own registry key, named by IDName, so two mod folders with the
             ' same name share their settings.
-            Return get_RegKey("HKEY_CURRENT_USER\\Software\\SampleDev\\B4ME_ModManager\\Mods\\" & IDName, ValueName)
+            Return RegKey("HKEY_CURRENT_USER\\Software\\SampleDev\\B4ME_ModManager\\Mods\\" & IDName, ValueName)
         End Get
         Set(ByVal Value As String)
-            set_RegKey("HKEY_CURRENT_USER\\Software\\SampleDev\\B4ME_ModManager\\Mods\\" & IDName, ValueName, Value)
+            RegKey("HKEY_CURRENT_USER\\Software\\SampleDev\\B4ME_ModManager\\Mods\\" & IDName, ValueName) = Value
         End Set
     End Property
 
@@ -74,10 +74,14 @@ Friend Class clsB4meMod
         End Get
     End Property
 
-    Public ReadOnly Property Order() As Integer
+    Public Property Order() As Integer
         Get
             Return aOrder
         End Get
+        Set(ByVal Value As Integer)
+            aOrder = Value
+            RegValue("Order") = Value
+        End Set
     End Property
 
     Public ReadOnly Property ModPathObject() As String
@@ -93,6 +97,7 @@ Friend Class clsB4meMod
         End Get
         Set(ByVal Value As Boolean)
             aActivated = Value
+            RegValue("Activated") = BoolToStr(Value)
         End Set
     End Property
 

@@ -273,7 +273,7 @@ Friend Class clsBIGPack
         Dim FileData() As Byte
         Dim FileName As String
         For k As Integer = 0 To UBound(Files)
-            FileName = Mid(Files(k), l + 1)
+            FileName = Mid(Files(k), l + 1).Replace("/", "\")
             If RaiseEvents Then RaiseEvent ProcessingFile(FileName)
             FileData = File2Bytes(Files(k))
 

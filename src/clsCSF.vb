@@ -89,8 +89,8 @@ Friend Class clsCSF
         StringCount += 1
 
         CSFData.AddString(" LBL")
-        ' Empty text writes 0 at this position and any other text writes 1; a text block follows
-        ' in both cases.
+        ' Empty text writes 0 at this position and no text block; any other text writes 1 and
+        ' one text block.
         If Text = "" Then
             CSFData.AddInteger(0)
         Else
@@ -98,6 +98,7 @@ Friend Class clsCSF
         End If
         CSFData.AddInteger(Name.Length)
         CSFData.AddString(Name)
+        If Text = "" Then Exit Sub
         CSFData.AddString(" RTS")
         ' The length is in UTF-16 characters, and the text takes twice that many bytes. For
         ' example, "Hi" writes 2 followed by 4 bytes.
@@ -259,7 +260,7 @@ Friend Class clsCSF
     ''' <summary>Returns the language-id of the OS</summary>
     Friend Function GetLangID() As Integer
         ' The stored registry value is reduced by one, so a stored 3 gives 2 (German).
-        Return String2Integer(get_RegKey("HKEY_LOCAL_MACHINE\\SOFTWARE\\EA GAMES\\The Battle for Middle-earth\\1.0", "Language"), 1) - 1
+        Return String2Integer(RegKey("HKEY_LOCAL_MACHINE\\SOFTWARE\\EA GAMES\\The Battle for Middle-earth\\1.0", "Language"), 1) - 1
     End Function
 End Class
 End Namespace

@@ -160,7 +160,7 @@ exit_:
         ' Clamps to the end of the array. With 10 bytes, offset 8 and length 5, only 2 bytes are
         ' copied. An offset past the end gives an empty array.
         If Offset + Length - 1 > UBound(ByteArray) Then Length = UBound(ByteArray) - Offset + 1
-        getBytes = New Byte(Length) {}
+        getBytes = New Byte(Length - 1) {}
         Array.Copy(ByteArray, Offset, getBytes, 0, Length)
     End Function
 
@@ -542,7 +542,7 @@ exit_:
 
     Friend Function getFilename(ByVal Filepath As String, Optional ByVal includeExtension As Boolean = True) As String
         Dim PP, PF As Integer
-        PF = InStrRev(Filepath, "\")
+        PF = InStrRev(Filepath.Replace("/", "\"), "\")
         PP = InStrRev(Filepath, ".")
         ' A dot only counts as an extension when it comes after the last backslash, so
         ' "C:\a.b\file" keeps "file" whole.
@@ -562,10 +562,10 @@ exit_:
 
     ''' <summary>
     ''' "C:\a\b.txt" gives "C:\a", or "C:\a\" with includeLastSeperator. A path with no backslash
-    ''' gives "". Forward slashes are not recognised.
+    ''' gives "". A forward slash counts as a separator too.
     ''' </summary>
     Friend Function getPathname(ByVal Filepath As String, Optional ByVal includeLastSeperator As Boolean = False) As String
-        Dim PF As Integer = InStrRev(Filepath, "\")
+        Dim PF As Integer = InStrRev(Filepath.Replace("/", "\"), "\")
         If PF = 0 Then Return ""
         If Not includeLastSeperator Then PF -= 1
         Return Mid(Filepath, 1, PF)

@@ -31,5 +31,13 @@ Partial Friend Module modINI
         End If
         Return ""
     End Function
+
+    Private Sub SetINIVar(ByVal INIPath As String, ByVal Block As String, ByVal Attrib As String, ByVal Value As String)
+        ' A missing file is created with just this setting.
+        Dim INIFile As New clsINIFile
+        If IO.File.Exists(INIPath) Then INIFile.Load(INIPath)
+        INIFile.Variable(Block, Attrib) = Value
+        INIFile.Save(INIPath)
+    End Sub
 End Module
 End Namespace

@@ -1,0 +1,11 @@
+#!/bin/bash
+# Builds every part and runs every test. Needs the .NET SDK, Mono and Xvfb (see README.md).
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all TEMP="${TEMP:-/tmp}"
+XUNIT="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+
+dotnet build src/App.vbproj
+dotnet build tests/App.Tests/App.Tests.vbproj
+
+xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/net48/App.Tests.dll -noshadow
