@@ -7,5 +7,7 @@ XUNIT="$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.consol
 
 dotnet build src/App.vbproj
 dotnet build tests/App.Tests/App.Tests.vbproj
+dotnet build tests/MainForm.Tests/MainForm.Tests.vbproj
 
 xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/net48/App.Tests.dll -noshadow
+xvfb-run -a mono "$XUNIT" tests/MainForm.Tests/bin/Debug/net48/MainForm.Tests.dll -noshadow

@@ -29,7 +29,7 @@ Public Class mainform
             installedModName.Font = New Font("Bahnschrift SemiLight", 12, FontStyle.Regular)
             installedModName.Cursor = Cursors.Hand
             installedModName.Visible = True
-            installedModName.Text = mdInstalled(intCount).ToString
+            installedModName.Text = mdInstalled(intCount).Name
             installedModName.Tag = installedModName.Text
             installedModName.BackColor = Color.Transparent
             installedModName.ForeColor = Color.Silver
@@ -74,6 +74,7 @@ Public Class mainform
         ' A mod label has been clicked.
         ' defColor = the text that is assigned to the label's Tag when created
         ' Toggle the clicked mod by renaming its folder with or without the DISABLED- prefix
+        If DirectCast(e, MouseEventArgs).Button = MouseButtons.Right Then Exit Sub ' a right click opens the context menu only
         Dim lbl As Label = DirectCast(sender, Label)
         Dim defColor As String = CStr(lbl.Tag)
         lbl.ForeColor = Color.FromArgb(202, 109, 42)
@@ -162,6 +163,7 @@ Public Class mainform
     Private Sub btnExportModList_Click(sender As Object, e As EventArgs) Handles btnExportModList.Click
         ' Loop through the items in the panel rather than the mod folder
         ' in case the list includes a disabled mod.
+        If panelInstalled.Controls.Count > 0 Then
         Dim serverName As String = ""
         Dim folderInfo As New FileInfo(My.Settings.configServerPath)
         Dim serverFolder As String = folderInfo.Directory.Name.ToString
@@ -170,7 +172,6 @@ Public Class mainform
         ' minus "Server" (6) minus 2 leaves "C:\Games". It relies on configServerPath ending in
         ' "\".
         Dim sPanel As String = My.Settings.configServerPath.Substring(0, My.Settings.configServerPath.Length - serverFolder.Length - 2)
-        If panelInstalled.Controls.Count > 0 Then
             Dim numOfMods As Integer
             ' Only mod labels are added to the panel, so the control count equals the number of
             ' mods.
@@ -190,7 +191,7 @@ Public Class mainform
                 Next
                 fileWriter.WriteLine(String.Format("{0}{1} mods exported from ""{2}""{3}located here: ""{4}""", vbCrLf, numOfMods, My.Settings.configServerName, vbCrLf, sPanel))
                 fileWriter.Close()
-                Process.Start("explorer.exe", receivingDir)
+                Process.Start("explorer.exe", Path.GetFullPath(receivingDir))
             Else
             End If
         Else
@@ -213,14 +214,14 @@ Public Class mainform
             My.Computer.FileSystem.CopyDirectory(currentLoc, backupLoc)
             MsgBox(String.Format("Made a backup of {0}!", hoveredItem))
             CreateList()
-            Process.Start("explorer.exe", backupLoc)
+            Process.Start("explorer.exe", Path.GetFullPath(backupLoc))
         End If
         ' This is cleared after each menu action, so the next action needs a fresh hover.
         hoveredItem = ""
     End Sub
 
     Private Sub btnOpenSrcFolder_Click(sender As Object, e As EventArgs) Handles btnOpenSrcFolder.Click
-        Process.Start("explorer.exe", String.Format("{0}user\mods\{1}\", My.Settings.configServerPath, hoveredItem))
+        Process.Start("explorer.exe", Path.GetFullPath(String.Format("{0}user\mods\{1}\", My.Settings.configServerPath, hoveredItem)))
         hoveredItem = ""
     End Sub
 
