@@ -3,7 +3,7 @@
  * from the index, makes one card per distinct Nexus page, then one for each indexed or listed mod
  * no page claimed, and passes every card through With for install state and unfetched needs.
  * TargetOf decides every card's support: it is called once with the live wikiDownloads setting and
- * once with true, which separates Ready from DownloadsOff. Judge is separate and runs on a scan
+ * once with true, which separates Installable from WikiOnly. Judge is separate and runs on a scan
  * after a fetch. Nothing here keeps state between calls.
  */
 using System.Text.RegularExpressions;
@@ -77,7 +77,7 @@ public static class Browse
         }
 
         // An index with no entries at all is read as not loaded, which turns an unmapped page into
-        // CatalogOffline instead of NeedsModInfo.
+        // Unknown instead of Manual.
         bool catalogLoaded = index.Mods.Count > 0 || index.Listed.Count > 0;
         List<BrowseMod> built = [];
         // Nexus pages per id, deduped
@@ -99,11 +99,11 @@ public static class Browse
             bool isInstalled = (guid != null && installedGuids.Contains(guid)) || installedNexusIds.Contains(page.ModId);
             // Checked in order: installed, fetchable now, fetchable only with wiki downloads, then
             // unmapped. For example, a mapped mod with a wiki release and no GitHub source, with
-            // wiki downloads off, is DownloadsOff.
+            // wiki downloads off, is WikiOnly.
             BrowseSupport support = isInstalled ? BrowseSupport.Installed
-                : guid != null && TargetOf(index, guid, wikiDownloads) != null ? BrowseSupport.Ready
-                : guid != null && TargetOf(index, guid, true) != null ? BrowseSupport.DownloadsOff
-                : catalogLoaded ? BrowseSupport.NeedsModInfo : BrowseSupport.CatalogOffline;
+                : guid != null && TargetOf(index, guid, wikiDownloads) != null ? BrowseSupport.Installable
+                : guid != null && TargetOf(index, guid, true) != null ? BrowseSupport.WikiOnly
+                : catalogLoaded ? BrowseSupport.Manual : BrowseSupport.Unknown;
             // An unmapped page gets the id "nexus:" plus its mod id (page 42 gives "nexus:42") and
             // a null Guid, so With leaves it without install state.
             built.Add(With(new BrowseMod(
@@ -129,10 +129,10 @@ public static class Browse
         {
             // In the Where above, seenGuids.Add both filters and records, so a guid in both Mods
             // and Listed gives one card, the indexed one first in the Concat. Only mods fetchable
-            // with wiki downloads on get here, so support is never NeedsModInfo or CatalogOffline,
+            // with wiki downloads on get here, so support is never Manual or Unknown,
             // and installed is judged by guid alone.
             BrowseSupport support = installedGuids.Contains(mod.Guid) ? BrowseSupport.Installed
-                : TargetOf(index, mod.Guid, wikiDownloads) != null ? BrowseSupport.Ready : BrowseSupport.DownloadsOff;
+                : TargetOf(index, mod.Guid, wikiDownloads) != null ? BrowseSupport.Installable : BrowseSupport.WikiOnly;
             // These cards have no Nexus details: empty text, zero counts and no thumbnail; a
             // listed mod's version is empty.
             built.Add(With(new BrowseMod(mod.Guid, mod.Name, "", "", mod.Version, "", 0, 0, null, mod.NexusId, mod.Guid, support), index, installedGuids, installOf, freshOf, wikiDownloads));

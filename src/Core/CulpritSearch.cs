@@ -301,7 +301,7 @@ public static class CulpritSearch
         switch (plan)
         {
             // Case order matters: each answered case must come before the general case with the
-            // same armed state. This is the only case that reports Settled.
+            // same armed state. This is the only case that reports IsPlanChanged.
             case StartPlan.Search { IsArmed: true } firstRound when answered == firstRound.Token:
             {
                 var next = After(firstRound, hasCrashed: true);
@@ -309,33 +309,33 @@ public static class CulpritSearch
                 // of arming.
                 var token = next is StartPlan.Search n ? n.Token : null;
                 return new StartRead(next, token, token,
-                    SaveProbe: true, ErrorMods: null, Settled: true,
+                    HasRoundCrashed: true, LastCrash: null, IsPlanChanged: true,
                     token is null ? AtFirstFrame.Nothing : AtFirstFrame.Arm);
             }
             // An armed round with no open answer is kept as is, with no tokens, and is set again
             // on the first frame.
             case StartPlan.Search { IsArmed: true } round:
-                return new StartRead(round, null, null, SaveProbe: false, ErrorMods: null, Settled: false,
+                return new StartRead(round, null, null, HasRoundCrashed: false, LastCrash: null, IsPlanChanged: false,
                     AtFirstFrame.SetRoundAgain);
             // An unarmed round that the open mark answers keeps its token in the second place
             // only, and goes on after the crash.
             case StartPlan.Search round when answered == round.Token:
-                return new StartRead(round, round.Token, null, SaveProbe: true, ErrorMods: null, Settled: false,
+                return new StartRead(round, round.Token, null, HasRoundCrashed: true, LastCrash: null, IsPlanChanged: false,
                     AtFirstFrame.GoOnAfterCrash);
             // An unarmed, unanswered round carries its token in both places and is armed on the
             // first frame.
             case StartPlan.Search round:
-                return new StartRead(round, round.Token, round.Token, SaveProbe: false, ErrorMods: null, Settled: false,
+                return new StartRead(round, round.Token, round.Token, HasRoundCrashed: false, LastCrash: null, IsPlanChanged: false,
                     AtFirstFrame.Arm);
             case StartPlan.Safe:
                 // Safe Start's one round settles nothing and reports no crashed mods.
-                return new StartRead(plan, null, null, SaveProbe: false, ErrorMods: null, Settled: false,
+                return new StartRead(plan, null, null, HasRoundCrashed: false, LastCrash: null, IsPlanChanged: false,
                     AtFirstFrame.EndSafeStart);
             default:
                 // For other plans, an open session passes on its ErrorMods, or an empty array when
                 // it has none. A closed or missing mark gives null.
-                return new StartRead(plan, null, null, SaveProbe: false, ErrorMods: roundRunning ? last?.ErrorMods ?? Array.Empty<string>() : null,
-                    Settled: false, AtFirstFrame.Nothing);
+                return new StartRead(plan, null, null, HasRoundCrashed: false, LastCrash: roundRunning ? last?.ErrorMods ?? Array.Empty<string>() : null,
+                    IsPlanChanged: false, AtFirstFrame.Nothing);
         }
     }
 
@@ -353,7 +353,7 @@ public static class CulpritSearch
             StartPlan.Safe safe => new PlanView.SafeSet(safe.Off),
             StartPlan.Search search => new PlanView.Round(search.Round,
                 search.Original.Where(guid => !search.IsOn(guid)).ToList(), search.Suspects.Count,
-                search.IsTest, answered: answers == search.Token,
+                search.IsTest, IsRunning: answers == search.Token,
                 hasRoundCrashed),
             StartPlan.Found found => new PlanView.Found(found.Culprit, found.AlsoOff),
             StartPlan.NotFound => new PlanView.NotFound(),

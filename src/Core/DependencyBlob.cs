@@ -37,8 +37,8 @@ public static class DependencyBlob
         var bits = reader.ReadInt32();
         // Fewer than four bytes after the guid gives no relation at all.
         if (bits is not { } recorded) return null;
-        // For example, flags 2 or 3 have the soft bit set and give Wants, while 0 or 1 give Needs.
-        return new DeclaredRelation((recorded & SoftFlag) != 0 ? RelationKind.Wants : RelationKind.Needs, guid!);
+        // For example, flags 2 or 3 have the soft bit set and give WorksWith, while 0 or 1 give Needs.
+        return new DeclaredRelation((recorded & SoftFlag) != 0 ? RelationKind.WorksWith : RelationKind.Needs, guid!);
     }
 
     private sealed class BlobReader(byte[] blob)

@@ -1,7 +1,4 @@
 using System.Collections.Generic;
-using System.Reflection.Metadata;
-using System.Reflection.PortableExecutable;
-using BepInEx;
 
 namespace ModManager.Core;
 

@@ -29,7 +29,7 @@ public static class DownloadAddress
         var host = uri.Host.ToLowerInvariant();
         return host is "github.com"
             || host.EndsWith(".githubusercontent.com", StringComparison.Ordinal)
-            || (wikiDownloads && host == "sldb.core-directive.com");
+            || (wikiDownloads && host == MirrorAddress.Host);
     }
 
     /// <summary>

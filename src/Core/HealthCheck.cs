@@ -75,7 +75,7 @@ public static class HealthCheck
             .Where(mod => mod.State is not ModState.Off)
             .SelectMany(mod => mod.Relations
                 .Where(relation =>
-                    relation.Kind == RelationKind.Dependency
+                    relation.Kind == RelationKind.Needs
                     && relation.Guid == toolkitGuid
                     && relation.Status == RelationStatus.WrongVersion)
                 .Select(relation => (HealthFinding)new HealthFinding.OldToolkit(

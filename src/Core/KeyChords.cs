@@ -1,7 +1,7 @@
 /*
  * Matches each '+'-separated part of a chord to a given key name ignoring case. It then rebuilds
  * the chord as its one non-modifier key followed by the modifiers it holds, in the order of
- * Modifiers.
+ * Modifiers. Step turns one keyboard poll of a capture into such a chord.
  */
 namespace ModManager.Core;
 
@@ -48,5 +48,22 @@ public static class KeyChords
         return triggers.Count is 1
             ? string.Join(" + ", triggers.Concat(Modifiers.Where(chord.Contains)))
             : null;
+    }
+
+    /// <summary>
+    /// One keyboard poll of a capture: Escape cancels; a key that is no modifier is captured with
+    /// the modifiers held, in the form <see cref="Normalize"/> gives, when the setting allows them.
+    /// A modifier alone waits for the key it goes with, unless the setting takes no modifiers.
+    /// </summary>
+    public static CaptureStep Step(IReadOnlyList<string> pressed, IReadOnlyList<string> heldModifiers, bool allowsModifiers)
+    {
+        if (pressed.Contains("Escape"))
+            return new CaptureStep.Cancelled();
+        var trigger = pressed.FirstOrDefault(key => !Ignored.Contains(key) && (!allowsModifiers || !Modifiers.Contains(key)));
+        if (trigger is null)
+            return new CaptureStep.Waiting();
+        return new CaptureStep.Captured(allowsModifiers
+            ? string.Join(" + ", Modifiers.Where(heldModifiers.Contains).Prepend(trigger))
+            : trigger);
     }
 }

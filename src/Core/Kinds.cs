@@ -1,6 +1,6 @@
 /*
  * Holds the plain enums the core code shares to label apply modes, browse state, clashes, patch
- * effects, powers, relations and problems. No member is given an explicit number, so each enum
+ * effects, relations and problems. No member is given an explicit number, so each enum
  * counts up from zero in the order written.
  */
 namespace ModManager.Core;
@@ -50,11 +50,6 @@ public enum CodeSource
     Harmony, Claim
 }
 
-public enum FieldKind
-{
-    Flag, Whole, Float, Double, Text, Other
-}
-
 public enum LinkKind
 {
     Nexus, GitHub, Website, Issues, Changelog
@@ -86,11 +81,6 @@ public enum PatchRisk
     /// Harmless is zero and LikelyClash is the highest value, so comparing values ranks the risks.
     /// </summary>
     Harmless, MayClash, LikelyClash
-}
-
-public enum Power
-{
-    Network, StartsPrograms, NativeCode, LoadsOtherCode, Registry, OpensFiles, AddsDll, Unreadable
 }
 
 public enum ProblemLevel

@@ -3,8 +3,6 @@
  * own Equals.
  */
 using System;
-using ModManager.Utils;
-using SemanticVersioning;
 
 namespace ModManager.Core;
 

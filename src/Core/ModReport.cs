@@ -120,25 +120,25 @@ public static class ModReport
                 // The risk test comes first, so a safe overlap never reaches Add and never takes
                 // up the pair. If A lists B and B lists A, only the entry met first in view.Mods
                 // order is written.
-                if (overlap.Risk == PatchRisk.OverlapSafe || !patched.Add(PairKey(mod.Guid, overlap.Guid)))
+                if (overlap.Risk == PatchRisk.Harmless || !patched.Add(PairKey(mod.Guid, overlap.Guid)))
                 {
                     continue;
                 }
 
                 // Within a risky pair, methods whose own risk is safe are left out of the list.
-                var shared = overlap.Methods.Where(method => method.Risk != PatchRisk.OverlapSafe).ToList();
+                var shared = overlap.Methods.Where(method => method.Risk != PatchRisk.Harmless).ToList();
                 lines.Add(nameOf(mod.Guid) + " and " + nameOf(overlap.Guid) + " patch the same methods and " + RiskWords(overlap.Risk)
                     + ": " + Listed(shared.Select(method => method.Name + Why(method, nameOf)).ToList(), ShownPerConflict));
             }
 
             foreach (var overlap in mod.ClaimClashes)
             {
-                if (overlap.Risk == PatchRisk.OverlapSafe || !claimed.Add(PairKey(mod.Guid, overlap.Guid)))
+                if (overlap.Risk == PatchRisk.Harmless || !claimed.Add(PairKey(mod.Guid, overlap.Guid)))
                 {
                     continue;
                 }
 
-                var clashes = overlap.Clashes.Where(clash => clash.Risk != PatchRisk.OverlapSafe).ToList();
+                var clashes = overlap.Clashes.Where(clash => clash.Risk != PatchRisk.Harmless).ToList();
                 // An empty GUID marks a clash with no second mod. Only this mod is named, with no
                 // risk words.
                 var named = overlap.Guid == ""
@@ -315,11 +315,11 @@ public static class ModReport
 
         // Off is the only state treated as disabled now; a mod that failed to load still counts as
         // switched on.
-        var inFile = mod.State != ModState.Off;
+        var inFile = mod.State is not ModState.Off;
         // Uninstalling overrides everything else. Otherwise a note appears only when the next
         // start differs from now; an Off mod with IsOnNextStart true gets ", on from the next
         // start".
-        var change = mod.Switch == ModSwitch.Uninstalled ? ", uninstalled from the next start"
+        var change = mod.Switch is ModSwitch.Uninstalled ? ", uninstalled from the next start"
             : mod.IsOnNextStart == inFile ? ""
             : mod.IsOnNextStart ? ", on from the next start" : ", off from the next start";
 

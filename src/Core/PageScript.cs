@@ -267,7 +267,7 @@ public static class PageScript
     {
         DataCheck.Checking => "{\"state\":\"checking\"}",
         DataCheck.NoCopy no => "{\"state\":\"noCopy\",\"reason\":" +
-                               Str(no.Reason == CheckNeed.LoadedFirst ? "loadedFirst" : "unreadable") + "}",
+                               Str(no.Reason == NoCopyReason.LoadedFirst ? "loadedFirst" : "unreadable") + "}",
         DataCheck.Done done => "{\"state\":\"done\",\"tables\":" + Int(done.Tables) +
                                ",\"rows\":" + Int(done.Rows) + ",\"reported\":" + Int(done.Reported) +
                                ",\"unreported\":" + List(done.Unreported, TableChangesJson) + "}",

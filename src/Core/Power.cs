@@ -1,8 +1,3 @@
-using System.IO.Compression;
-using System.Reflection.Metadata;
-using System.Reflection.PortableExecutable;
-using BepInEx;
-
 namespace ModManager.Core;
 
 /// <summary>Something a DLL is capable of.</summary>
@@ -28,4 +23,7 @@ public enum Power
 
     /// <summary>Opens a URL.</summary>
     OpensFiles,
+
+    /// <summary>Brings a DLL the mod did not have before.</summary>
+    AddsDll,
 }

@@ -89,7 +89,7 @@ public sealed class ProblemBook
     /// <summary>The known signature-resolver, Il2CppInterop and HarmonyX self-warnings: no mod can act on them, and one line of a ten-thousand line log can read as a finding.</summary>
     public static bool IsNoise(LoggedEvent logged)
         => logged.Text.StartsWith("Class::Init signatures have been exhausted", StringComparison.Ordinal)
-           || logged.Source == "Il2CppInterop" && logged.Level == ProblemLevel.Warn && logged.Text.Contains(" has unsupported parameter ", StringComparison.Ordinal)
+           || logged.Source == "Il2CppInterop" && logged.Level == ProblemLevel.Warning && logged.Text.Contains(" has unsupported parameter ", StringComparison.Ordinal)
            || logged.Source == "HarmonyX" && logged.Text.StartsWith("AccessTools.GetTypesFromAssembly", StringComparison.Ordinal);
 
     /// <summary>Splits a logged text into its message and its "at " stack lines.</summary>

@@ -111,7 +111,7 @@ namespace ModManager.Core
             // A keyboard shortcut is offered as a held hotkey.
             if (type.Name == "KeyboardShortcut")
             {
-                return new SettingKind.Hotkey(keyNames, held: true);
+                return new SettingKind.Hotkey(keyNames, AllowsModifiers: true);
             }
 
             // A shortcut is matched by type name before this check, so a type named
@@ -149,7 +149,7 @@ namespace ModManager.Core
             // A KeyCode is offered as a hotkey rather than a list of every key.
             if (type.Name == "KeyCode")
             {
-                return new SettingKind.Hotkey(keyNames, held: false);
+                return new SettingKind.Hotkey(keyNames, AllowsModifiers: false);
             }
 
             // Given Values replace the enum's names without being checked against them. With no

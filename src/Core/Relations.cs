@@ -53,7 +53,7 @@ public static class RelationResolver
             .ToList();
 
     /// <summary>
-    /// The other mods that need or host <paramref name="guid"/>, read off their own
+    /// The other mods that need <paramref name="guid"/>, read off their own
     /// declarations. <paramref name="declaredBy"/> is keyed by the declaring mod's guid.
     /// </summary>
     public static IReadOnlyList<Relation> Dependents(
@@ -64,7 +64,7 @@ public static class RelationResolver
             .Where(mod => mod.Guid != guid && declaredBy.ContainsKey(mod.Guid))
             .SelectMany(mod => declaredBy[mod.Guid]
                 .Where(relation => relation.Guid == guid
-                    && relation.Kind is RelationKind.Needs or RelationKind.Hoster)
+                    && relation.Kind is RelationKind.Needs)
                 .Select(relation => relation.Kind)
                 .Distinct()
                 .Select(kind => new Relation(
@@ -80,7 +80,7 @@ public static class RelationResolver
     /// <summary>What a needs section asks of the user, from the mods it points at.</summary>
     public static NeededMods Needed(IReadOnlyList<Relation> relations)
     {
-        // Only Needs relations count here, so Hoster relations and any relation already On add
+        // Only Needs relations count here, so other kinds and any relation already On add
         // nothing to the three lists.
         List<Relation> required = relations.Where(relation => relation.Kind == RelationKind.Needs).ToList();
         // WrongVersion entries always have a range, because Resolve gives that status only when
@@ -126,7 +126,7 @@ public static class RelationResolver
         return new Relation(
             relation.Kind, relation.Guid, other.DisplayName,
             other.IsOnNextStart ? RelationStatus.On : RelationStatus.Off,
-            CanTurnOn: other.Switch == ModSwitch.Allowed,
+            CanTurnOn: other.Switch is ModSwitch.Allowed,
             relation.Range);
     }
 }

@@ -3,8 +3,6 @@
  * and the last RollbackState. Every method works only from its arguments and keeps no state, so
  * the methods can be called in any order.
  */
-using ModManager.Services;
-
 namespace ModManager.Core;
 
 /// <summary>

@@ -4,7 +4,6 @@
  * now and records the time whenever it says yes.
  */
 using System.Reflection;
-using BepInEx.Bootstrap;
 
 namespace ModManager.Core;
 

@@ -33,16 +33,16 @@ public sealed record SessionMark(bool IsClosed, string? Round, IReadOnlyList<str
     public static SessionMark? Parse(string text)
     {
         var lines = PlanText.Lines(text);
-        if (lines.Count == 0 || lines[0].Line is not ("closed" or "running") || lines[0].Fields.Count > 0)
+        if (lines.Count == 0 || lines[0].Key is not ("closed" or "running") || lines[0].Values.Count > 0)
         {
             return null;
         }
         // Only the first field of the first round line is used.
-        var round = lines.FirstOrDefault(line => line.Line == "round").Fields?.FirstOrDefault();
+        var round = lines.FirstOrDefault(line => line.Key == "round").Values?.FirstOrDefault();
         // Fields from all error lines are collected without a cap, so a parsed mark can list more
         // than three mods.
-        var errors = lines.Where(line => line.Line == "error").SelectMany(line => line.Fields).ToList();
-        return new SessionMark(lines[0].Line == "closed", round, errors);
+        var errors = lines.Where(line => line.Key == "error").SelectMany(line => line.Values).ToList();
+        return new SessionMark(lines[0].Key == "closed", round, errors);
     }
 
     // The distinct owners of error-level problems, newest first, capped at MaxErrorMods.

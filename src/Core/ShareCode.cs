@@ -67,7 +67,7 @@ public static class ShareCode
     ///
     /// 读不出可用的方案时，返回一个双语提示。
     /// </summary>
-    public static (Profile? profile, BilingualText? problem) Read(string pasted)
+    public static (Profile? Profile, BilingualText? Problem) Read(string pasted)
     {
         var (body, outcome) = ShareCodec.Unpack(pasted, Prefix, MaxCodeLength, MaxUnpackedBytes);
         switch (outcome)

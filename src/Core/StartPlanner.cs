@@ -7,8 +7,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text.Json;
 using System.Text.Json.Nodes;
-using ModManager.Catalog;
-using ModManager.Search;
 
 namespace ModManager.Core;
 
