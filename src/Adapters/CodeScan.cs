@@ -498,7 +498,7 @@ internal sealed partial class CodeScan
             // The limits are checked once per chunk, so one chunk's worth of changes can push past
             // them before the scan stops.
             if (ranges > MostChangedBytes || runs.Count > MostRuns)
-                return new ScanResult.Failed(NoScanReason.DiscrepancyLimit, $"found over {MostChangedBytes >> 10} KB of the game's code changed, far more than mods change, so GameAssembly.dll on disk can't be the one the game loaded");
+                return new ScanResult.Failed(NoScanReason.TooMany, $"found over {MostChangedBytes >> 10} KB of the game's code changed, far more than mods change, so GameAssembly.dll on disk can't be the one the game loaded");
         }
 
         // scanned >> 20 rounds down to whole MB, so 40,000,000 bytes is reported as 38.

@@ -58,7 +58,7 @@ internal static class ConfigWriter
     private static SettingNote Failed(SettingId id, string reason, Action<string> log)
     {
         log($"could not set {id}: {reason}");
-        return new SettingNote(id, Bad: true, NotSaved);
+        return new SettingNote(id, IsWarning: true, NotSaved);
     }
 
     private static SettingNote Failed(Setting setting, string reason, Action<string> log) =>

@@ -98,9 +98,9 @@ internal static class HarmonyPatches
         // can do the same.
         if (prefix != null && (prefix.ReturnType == typeof(bool) || TakesByRef(prefix, "__runOriginal")))
             effects.Add(PatchEffect.CanSkip);
-        // A prefix with no detected effect still shows as RunsFirst, so every owned prefix yields
+        // A prefix with no detected effect still shows as RunsBefore, so every owned prefix yields
         // at least one entry.
-        return effects.Count > 0 ? effects : new[] { PatchEffect.RunsFirst };
+        return effects.Count > 0 ? effects : new[] { PatchEffect.RunsBefore };
     }
 
     private static IEnumerable<PatchEffect> AfterEffects(MethodInfo? patch)

@@ -989,25 +989,25 @@ internal sealed class ModsSession
             Trash = _catalog.Trash(), Health = _catalog.Health(mods) };
         // The browse list is empty while update checks are off, since its data comes from those
         // checks.
-        view.Browse = _isCheckingForUpdates()
+        view = view with { Browse = _isCheckingForUpdates()
             ? Browse.List(_updates.Nexus, _updates.Index, mods.Select(mod => mod.Guid).ToHashSet(StringComparer.Ordinal),
                 Browse.InstalledNexusIds(mods, _updates.Index), _updates.InstallOf, _updates.FreshOf, _isUsingWikiCopies())
-            : Array.Empty<BrowseMod>();
-        // The feed shows Checking while Nexus is being asked or the index has not settled.
-        view.BrowseFeed = !_isCheckingForUpdates() ? BrowseFeed.Off : (_nexus.IsAsking || !_checks.IsIndexSettled) ? BrowseFeed.Checking : BrowseFeed.Current;
+            : Array.Empty<BrowseMod>() };
+        // The feed shows Asking while Nexus is being asked or the index has not settled.
+        view = view with { BrowseFeed = !_isCheckingForUpdates() ? BrowseFeed.Off : (_nexus.IsAsking || !_checks.IsIndexSettled) ? BrowseFeed.Asking : BrowseFeed.Ready };
         // An unreadable profile file still shows a pasted or shown profile, with the Unreadable
         // note in place of the normal one.
-        view.Profiles = IsProfilesRead()
+        view = view with { Profiles = IsProfilesRead()
             ? new ProfilesView(Profiles(), ShownCheck(mods), _profileProblem, _profileNote)
-            : new ProfilesView(Array.Empty<Profile>(), ShownCheck(mods), _profileProblem, ProfileNotes.Unreadable);
-        view.GameKeys = GameKeyBindings();
-        view.DataCheck = _dataCheck;
-        view.CodeCheck = _codeCheck;
-        view.StartPlan = _starts.View;
-        view.PlanHolds = _starts.Holds;
-        view.PlanFailed = _starts.Failed;
-        view.PlanRefusal = _starts.WhyNot(mods);
-        view.LastCrash = _starts.LastCrash;
+            : new ProfilesView(Array.Empty<Profile>(), ShownCheck(mods), _profileProblem, ProfileNotes.Unreadable) };
+        view = view with { GameKeys = GameKeyBindings() };
+        view = view with { DataCheck = _dataCheck };
+        view = view with { CodeCheck = _codeCheck };
+        view = view with { StartPlan = _starts.View };
+        view = view with { PlanHolds = _starts.Holds };
+        view = view with { PlanFailed = _starts.Failed };
+        view = view with { PlanRefusal = _starts.WhyNot(mods) };
+        view = view with { LastCrash = _starts.LastCrash };
         return view;
     }
 

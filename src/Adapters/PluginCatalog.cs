@@ -536,7 +536,7 @@ internal sealed partial class PluginCatalog(
             // Guids of everything in the trash, not only items trashed this session.
             List<string> trashed = [.. trash.Items().Select(item => item.Guid)];
             // An empty string stands for a BepInEx version that is not known.
-            InstallSnapshot snapshot = scanner.Scan(BepInEx.Paths.BepInExVersion?.ToString() ?? "", running, trashed);
+            InstallScan snapshot = scanner.Scan(BepInEx.Paths.BepInExVersion?.ToString() ?? "", running, trashed);
             return HealthCheck.Find(snapshot, mods, "com.dev.survivallog.exiledtoolkit");
         }
         catch (Exception ex)

@@ -102,9 +102,13 @@ internal static class PluginFileReader
         // documentation requires concurrent opens with different access to agree).
         using var file = new FileStream(path, FileMode.Open, FileAccess.Read,
             FileShare.Read | FileShare.Write | FileShare.Delete);
-        // InMemory makes Cecil copy the stream into memory, which lets the using above close the
-        // file when this method returns while deferred reads still work.
-        return AssemblyDefinition.ReadAssembly(file, new ReaderParameters
+        // Cecil reads a stream it is handed lazily (InMemory only copies a file it opens itself),
+        // so the file is copied into memory here, which lets the using above close the file when
+        // this method returns while deferred reads still work.
+        var copy = new MemoryStream();
+        file.CopyTo(copy);
+        copy.Position = 0;
+        return AssemblyDefinition.ReadAssembly(copy, new ReaderParameters
         {
             ReadingMode = ReadingMode.Deferred,
             InMemory = true,

@@ -44,6 +44,9 @@ internal sealed class TableShape
 
     public string Table { get; }
     public int DictionaryAt { get; }
+    public nint DictionaryClass => _dictionaryClass;
+    public int EntriesAt => _entriesAt;
+    public int CountAt => _countAt;
     /// <summary>
     /// Comes from the entries array's element size, which is zero when that array class was zero.
     /// </summary>
