@@ -2,7 +2,8 @@
  * The plug-in's entry, which BepInEx creates and calls Load on. Load logs the start line that
  * LogWatch reads the earlier log up to, binds the four settings the session reads, builds the
  * session's parts over BepInEx's folders (its own files under BepInEx/ModManager, mods turned off
- * in its off folder, outside plugins) and sets the session going through Ticker.
+ * in its off folder, outside plugins), hands the page (Page/modmanager.html, embedded) to the
+ * toolkit's WebPage and sets the session going through Ticker.
  */
 using BepInEx;
 using BepInEx.Unity.IL2CPP;
@@ -52,7 +53,7 @@ public sealed class Plugin : BasePlugin
         var tables = new GameTables(log);
         tables.Hook(new PatchKit(new Harmony(Guid), log));
         var starts = new StartPlans(new SavedFile(File("session.txt"), "session mark", log), new SavedFile(File("plan.txt"), "start plan", log), catalog, log);
-        var session = new ModsSession(new WebPage("modmanager"), catalog, items, book, checks, nexus, fits, installer, watch, tables,
+        var session = new ModsSession(new WebPage("modmanager", new StreamReader(typeof(Plugin).Assembly.GetManifestResourceStream("modmanager.html")!).ReadToEnd()), catalog, items, book, checks, nexus, fits, installer, watch, tables,
             new CodeScan(log), starts, new SavedFile(File("profiles.txt"), "profiles", log),
             () => openKey.Value, () => checking.Value, () => wikiCopies.Value, () => toast.Value, log);
         checking.SettingChanged += (_, _) => session.CheckForUpdates(checking.Value);

@@ -14,6 +14,7 @@ public class JobTests : World
     public void OpensAndClosesByHotkeyAndEscape()
     {
         Open();
+        Assert.Contains("window.__modmanager =", GameFolder.Page.Html);
         Assert.Contains(".open(", Last);
         Assert.True(InputGate.IsHeld);
         Press(KeyCode.F8);

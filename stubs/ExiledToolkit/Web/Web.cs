@@ -1,7 +1,7 @@
 // Small working replacement for the ExiledToolkit sibling plug-in: its in-game web page support.
 // The in-game browser is a plain stand-in: a WebPage keeps what it was installed with and every
-// script it was told to run. The page's messages come in through PageInbox.Post (what the page's
-// script calls) and go to each mailbox whose prefix they start with. Also the page keyboard claim,
+// script it was told to run. A page sends a message by console.log(message); the browser hands each
+// such line to PageInbox.Post, which gives it to each mailbox whose prefix it starts with. Also the page keyboard claim,
 // the game's item icons and toasts.
 using System.Collections.Concurrent;
 using BepInEx;
