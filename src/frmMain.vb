@@ -362,7 +362,7 @@ DisableGUI:
     End Sub
 
     Private Sub mnuSetModPath_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSetModPath.Click
-        If B4ME.SelectModPath Then ReloadMods()
+        If B4ME.SelectModPath Then CheckValidity()
     End Sub
 
     Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click
