@@ -15,7 +15,8 @@ public static class GameFolder
 {
     public const string Prefix = "slmod|modmanager|";
 
-    public static void Lay(string game)
+    /// <summary>A game folder; with <paramref name="web"/>, update checks start on and ask the server there.</summary>
+    public static void Lay(string game, Uri? web = null)
     {
         var bepInEx = Path.Combine(game, "BepInEx");
         void Put(string folder, params string[] files)
@@ -30,9 +31,10 @@ public static class GameFolder
         Put(Path.Combine(bepInEx, "plugins", "ModManager"), "ModManager.Adapters.dll", "ModManager.Core.dll");
         Put(Path.Combine(bepInEx, "plugins", "ExiledToolkit"), "ExiledToolkit.dll");
         Put(Path.Combine(bepInEx, "plugins"), "Fishing.dll", "Campfire.dll");
-        // No run here reaches the internet: update checks start off.
+        // No run here reaches the internet: update checks start off, or ask the stand-in server at web.
         Directory.CreateDirectory(Path.Combine(bepInEx, "config"));
-        File.WriteAllText(Path.Combine(bepInEx, "config", "com.dev.survivallog.modmanager.cfg"), "[Updates]\nCheck for updates = false\n");
+        File.WriteAllText(Path.Combine(bepInEx, "config", "com.dev.survivallog.modmanager.cfg"),
+            web == null ? "[Updates]\nCheck for updates = false\n" : $"[Updates]\nCheck for updates = true\nWeb base address = {web}\n");
         // The game's item icons, as ExiledToolkit exports them.
         Directory.CreateDirectory(Path.Combine(bepInEx, "cache", "webicons"));
         using var icon = typeof(Fishing.FishingPlugin).Assembly.GetManifestResourceStream("icon.png")!;
@@ -53,9 +55,11 @@ public static class GameFolder
         IL2CPPChainloader.Instance.Initialize(Path.Combine(game, "Game.exe"));
         IL2CPPChainloader.Instance.Execute();
 
+        // The game's tables live in IL2CPP memory, in the classes GameAssembly has for them.
+        GameClasses.Register();
         var config = new ConfigManager
         {
-            _Config_Item_Dict = new(), _Config_ProductionList_Dict = new(), _Config_Language_Dict = new(),
+            _Config_Item_Dict = new(), _Config_ProductionList_Dict = new(), _Config_Language_Dict = new(), _Config_Action_Dict = new(),
         };
         void Item(int id, string key, string english, string chinese, string icon, ItemCategory category)
         {
@@ -71,6 +75,8 @@ public static class GameFolder
         materials.Add(101);
         materials.Add(102);
         config._Config_ProductionList_Dict.Add(1, new Config_ProductionList { ID = 1, ProductID = product, MaterialList = materials });
+        config._Config_Action_Dict.Add(1, new Config_Action { ID = 1, ActionName = "Chop", WebIcon = "axe", Duration = 4, Kind = ActionKind.Gather });
+        config._Config_Action_Dict.Add(2, new Config_Action { ID = 2, ActionName = "Grill", WebIcon = "fire", Duration = 10, Kind = ActionKind.Cook });
         ConfigManager.Instance = config;
         config.InitTowerWaveRewardTiers();
     }

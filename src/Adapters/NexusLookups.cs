@@ -54,14 +54,14 @@ internal sealed class NexusLookups
     /// </summary>
     bool _hasRun;
 
-    public NexusLookups(UpdateBook book, SavedFile saved, string appVersion, Action<string> log)
+    public NexusLookups(UpdateBook book, SavedFile saved, string appVersion, Uri? webBase, Action<string> log)
     {
         _book = book;
         _saved = saved;
         _log = log;
         // Redirects are not followed: a redirect comes back as its own status, with its Location
         // kept by Send, and is handled like any other answer that is not 200.
-        _client = new HttpClient(new HttpClientHandler { AllowAutoRedirect = false }) { Timeout = Timeout };
+        _client = new HttpClient(new WebBase(webBase)) { Timeout = Timeout };
         _client.DefaultRequestHeaders.UserAgent.ParseAdd("LorriNex-ModManager/" + appVersion);
         // A published key must send its application version (the base rules); a personal one is told apart by the
         // key, never by these headers.

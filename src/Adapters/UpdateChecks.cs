@@ -73,13 +73,13 @@ internal sealed class UpdateChecks
     /// </summary>
     private int _run;
 
-    public UpdateChecks(UpdateBook book, SavedGameVersions saved, SavedFile savedIndex, string userAgent, Action<string> log)
+    public UpdateChecks(UpdateBook book, SavedGameVersions saved, SavedFile savedIndex, string userAgent, Uri? webBase, Action<string> log)
     {
         _book = book;
         _saved = saved;
         _savedIndex = savedIndex;
         _log = log;
-        var client = new HttpClient(new HttpClientHandler { AllowAutoRedirect = false });
+        var client = new HttpClient(new WebBase(webBase));
         client.Timeout = Timeout;
         _client = client;
         _client.DefaultRequestHeaders.UserAgent.ParseAdd(userAgent);

@@ -84,7 +84,7 @@ internal sealed class UpdateInstaller
     private readonly ConcurrentDictionary<string, (FreshTarget Target, Downloaded Download)> _freshWaiting = new(StringComparer.Ordinal);
 
     public UpdateInstaller(UpdateBook book, BackupShelf shelf, RepositoryPins pins, string userAgent,
-                           Func<bool> isUsingWikiCopies, Action<string> log)
+                           Func<bool> isUsingWikiCopies, Uri? webBase, Action<string> log)
     {
         _book = book;
         _isUsingWikiCopies = isUsingWikiCopies;
@@ -94,7 +94,7 @@ internal sealed class UpdateInstaller
 
         // Redirects are followed by hand in Download, so every new address must pass
         // DownloadAddress's rule before it is requested.
-        var handler = new HttpClientHandler { AllowAutoRedirect = false };
+        var handler = new WebBase(webBase);
         // A buffered response body over 50 × 1024 × 1024 = 52,428,800 bytes makes the request
         // throw, and the catch in Get or Download turns that into a message.
         _client = new HttpClient(handler)

@@ -16,15 +16,15 @@ namespace ModManager.Core;
 public static class MirrorAddress
 {
     /// <summary>The mirror's host.</summary>
-    public const string Host = "mods-wiki.example";
+    public const string Host = "sldb.core-directive.com";
 
     /// <summary>
     /// Ends in a slash, which the appended paths and the offset in ForLanguage both rely on.
     /// </summary>
-    private const string Root = "https://mods-wiki.example/";
+    private const string Root = "https://" + Host + "/";
 
     /// <summary>The catalogue file itself, at the root of the wiki's downloads.</summary>
-    public static readonly Uri Index = new("https://mods-wiki.example/downloads/index.json");
+    public static readonly Uri Index = new(Root + "downloads/index.json");
 
     /// <summary>Whether <paramref name="name"/> is a file name this catalogue may use.</summary>
     public static bool IsFileName(string name) => FileName.IsMatch(name) && !name.Contains("..");

@@ -31,8 +31,13 @@ public static unsafe class IL2CPP
         return false;
     }
 
-    public static nint il2cpp_class_get_field_from_name(nint klass, string name) =>
-        C(klass)?.Fields.FirstOrDefault(field => F(field)?.Name == name) ?? 0;
+    /// <summary>The field of that name on the class or, failing that, on its parents.</summary>
+    public static nint il2cpp_class_get_field_from_name(nint klass, string name)
+    {
+        for (; C(klass) is { } known; klass = known.Parent)
+            if (known.Fields.FirstOrDefault(field => F(field)?.Name == name) is var field and not 0) return field;
+        return 0;
+    }
 
     /// <summary>The class's own fields one by one; iter starts at zero and the end gives zero.</summary>
     public static nint il2cpp_class_get_fields(nint klass, ref nint iter)
@@ -54,6 +59,21 @@ public static unsafe class IL2CPP
     public static uint il2cpp_array_length(nint array) => array == 0 ? 0 : (uint)*(nint*)(array + 3 * IntPtr.Size);
     public static int il2cpp_string_length(nint text) => text == 0 ? 0 : *(int*)(text + 2 * IntPtr.Size);
     public static char* il2cpp_string_chars(nint text) => (char*)(text + 2 * IntPtr.Size + 4);
+
+    public static string? Il2CppStringToManaged(nint text) => text == 0 ? null : new string(il2cpp_string_chars(text), 0, il2cpp_string_length(text));
+
+    /// <summary>A new game string: object header, length, then the UTF-16 characters and a zero.</summary>
+    public static nint ManagedStringToIl2Cpp(string? text)
+    {
+        if (text == null) return 0;
+        var size = 2 * IntPtr.Size + 4 + 2 * (text.Length + 1);
+        var at = Marshal.AllocHGlobal(size);
+        new Span<byte>((void*)at, size).Clear();
+        *(nint*)at = Il2CppRegistry.ClassFor(typeof(string));
+        *(int*)(at + 2 * IntPtr.Size) = text.Length;
+        text.AsSpan().CopyTo(new Span<char>(il2cpp_string_chars(at), text.Length));
+        return at;
+    }
 
     public static nint il2cpp_domain_get() => Il2CppRegistry.Domain;
 

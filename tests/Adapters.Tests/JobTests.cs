@@ -120,6 +120,7 @@ public class JobTests : World
     public void SavesUsesCopiesAndPastesProfiles()
     {
         Open();
+        Settle();
         Send("profileSave|main");
         Send($"switch|{Campfire}|0");
         Send("profileShow|main");

@@ -29,6 +29,7 @@ public class RuleTests : World
     public void AModTheStartPlanHoldsIsNotMoved()
     {
         Open();
+        Settle();
         Send("safeStart");
         Send($"switch|{Fishing}|1");
         Send($"uninstall|{Fishing}|0");

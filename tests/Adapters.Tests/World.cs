@@ -12,9 +12,9 @@ public abstract class World : IDisposable
 {
     protected readonly string Game = Path.Combine(Path.GetTempPath(), "mm-" + Guid.NewGuid().ToString("N")[..8]);
 
-    protected World()
+    protected World(Uri? web = null)
     {
-        GameFolder.Lay(Game);
+        GameFolder.Lay(Game, web);
         Start();
     }
 
@@ -33,10 +33,20 @@ public abstract class World : IDisposable
     protected static void Send(string command) => GameFolder.Send(command);
     protected static void Press(KeyCode key) => GameFolder.Tick(1, key);
     protected static void Open() => Press(KeyCode.F8);
-    /// <summary>Frames until the condition holds (background work runs on threads), five seconds at most.</summary>
+    /// <summary>With the page open, frames until the checks the start and the opening set going (the fit, data
+    /// and code checks) are in, so none of them redraws the page after a later step.</summary>
+    protected static void Settle() => Until(() => View() is var view && view.GetProperty("dataCheck").GetProperty("state").GetString() != "checking"
+        && view.GetProperty("codeCheck").GetProperty("state").GetString() != "checking"
+        && view.GetProperty("mods").EnumerateArray().All(mod => mod.GetProperty("state").GetString() != "loaded" || mod.GetProperty("fit").ValueKind != JsonValueKind.Null));
+
+    /// <summary>Frames until the condition holds (background work runs on threads); the test fails if it never does.</summary>
     protected static void Until(Func<bool> condition)
     {
-        for (var end = DateTime.UtcNow.AddSeconds(5); !condition() && DateTime.UtcNow < end; Thread.Sleep(10)) GameFolder.Tick();
+        for (var end = DateTime.UtcNow.AddSeconds(30); !condition(); Thread.Sleep(10))
+        {
+            Assert.True(DateTime.UtcNow < end, "waited 30 seconds for a state that never came");
+            GameFolder.Tick();
+        }
     }
 
     protected static string Last => GameFolder.Page.Scripts.Last();
@@ -60,7 +70,9 @@ public abstract class World : IDisposable
     public void Dispose()
     {
         GameFolder.Quit();
-        foreach (var listener in BepInEx.Logging.Logger.Listeners.ToList()) listener.Dispose();
+        // Taken off first, so a background thread of the ended game never writes to a closed log.
+        var listeners = BepInEx.Logging.Logger.Listeners;
+        lock (listeners) { foreach (var listener in listeners.ToList()) listener.Dispose(); listeners.Clear(); }
         try { Directory.Delete(Game, true); } catch (IOException) { }
     }
 }

@@ -143,4 +143,18 @@ public class CodeTests
         Assert.Equal(["Map.Draw", null], named.Unreported.Select(code => code.Method));
         Assert.Equal([0x2FFFu], named.Unnamed);
     }
+
+    [Fact]
+    public void TurnsClaimsIntoSpansAndJoinsRunsAcrossChunks()
+    {
+        var claims = new ExiledToolkit.ClaimSet([], [], [], [new("a", "Map.Draw")],
+            [new("a", "Map.Draw", 8, 4), new("a", "Map.Draw", -1, 4), new("a", "Map.Draw", 8, 0), new("a", "Map.Gone", 0, 4)]);
+        var spans = CodeSpan.OfClaims(claims, method => method == "Map.Draw" ? [0x1000u, 0x2000u] : []);
+        Assert.Equal([CodeSpan.Hook(0x1000, CodeSource.Claim), CodeSpan.Hook(0x2000, CodeSource.Claim),
+            new CodeSpan(0x1000, 0x1008, 0x100C, CodeSource.Claim), new CodeSpan(0x2000, 0x2008, 0x200C, CodeSource.Claim)], spans);
+
+        var runs = new List<CodeRun>();
+        Assert.Equal((1, 1), (CodeDiff.Add(new byte[2], new byte[] { 0, 1 }, 0x1000, runs), CodeDiff.Add(new byte[2], new byte[] { 1, 0 }, 0x1002, runs)));
+        Assert.Equal([new CodeRun(0x1001, 2)], runs);
+    }
 }

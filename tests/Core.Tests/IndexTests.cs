@@ -38,7 +38,7 @@ public class IndexTests
         Assert.Equal("0.8.0", index.Identify("com.a.more", "0.8", null)!.Version);
         Assert.Equal("0.8.0", ModIndex.Newest(index.ModOf("com.a.more")!)!.Version);
         var latest = index.LatestOf("OWNER/repo")!;
-        Assert.Equal(("owner", "repo", "v0.8.0", "https://mods-wiki.example/en/mods/more-fps/"), (latest.Owner, latest.Repository, latest.Tag, latest.PageUrl));
+        Assert.Equal(("owner", "repo", "v0.8.0", "https://sldb.core-directive.com/en/mods/more-fps/"), (latest.Owner, latest.Repository, latest.Tag, latest.PageUrl));
         Assert.Equal("Crashes", index.BrokenWhy("com.a.more", "0.7")!.English);
         Assert.Null(index.BrokenWhy("com.a.more", "0.8.0"));
         Assert.Equal("com.b.x", Assert.Single(index.ConflictsOf("com.a.more")).OtherGuid);

@@ -1,8 +1,11 @@
-// A hand-made mod that needs Better Fishing, lists items of the game (the item picker), and logs an
-// error while it loads; the same file holds a second plug-in whose library is not installed.
+// A hand-made mod that needs Better Fishing, lists items of the game (the item picker), logs an
+// error while it loads and takes updates from GitHub; the same file holds a second plug-in whose
+// library is not installed.
 using BepInEx;
 using BepInEx.Configuration;
 using BepInEx.Unity.IL2CPP;
+
+[assembly: System.Reflection.AssemblyMetadata("ModManager.GitHub", "example/campfire")]
 
 namespace Campfire;
 

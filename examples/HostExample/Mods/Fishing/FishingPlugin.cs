@@ -1,5 +1,6 @@
 // A hand-made mod: settings of every kind (a range, a flag, a list of choices applied live, a key,
-// a world rule), an icon and a banner, and a patch on the game's table load.
+// a world rule), an icon and a banner, a GitHub repository and changelog for updates, and a patch on
+// the game's table load.
 using System.Reflection;
 using BepInEx;
 using BepInEx.Configuration;
@@ -13,6 +14,8 @@ using UnityEngine;
 [assembly: AssemblyMetadata("ModManager.Icon", "icon.png")]
 [assembly: AssemblyMetadata("ModManager.Banner", "banner.png")]
 [assembly: AssemblyMetadata("ModManager.Website", "https://example.com/fishing")]
+[assembly: AssemblyMetadata("ModManager.GitHub", "example/fishing")]
+[assembly: AssemblyMetadata("ModManager.Changelog", "https://github.com/example/fishing/blob/HEAD/CHANGELOG.md")]
 
 namespace Fishing;
 
