@@ -1000,15 +1000,17 @@ internal sealed class ModsSession
         view = view with { Profiles = IsProfilesRead()
             ? new ProfilesView(Profiles(), ShownCheck(mods), _profileProblem, _profileNote)
             : new ProfilesView(Array.Empty<Profile>(), ShownCheck(mods), _profileProblem, ProfileNotes.Unreadable) };
-        view = view with { GameKeys = GameKeyBindings() };
-        view = view with { DataCheck = _dataCheck };
-        view = view with { CodeCheck = _codeCheck };
-        view = view with { StartPlan = _starts.View };
-        view = view with { PlanHolds = _starts.Holds };
-        view = view with { PlanFailed = _starts.Failed };
-        view = view with { PlanRefusal = _starts.WhyNot(mods) };
-        view = view with { LastCrash = _starts.LastCrash };
-        return view;
+        return view with
+        {
+            GameKeys = GameKeyBindings(),
+            DataCheck = _dataCheck,
+            CodeCheck = _codeCheck,
+            StartPlan = _starts.View,
+            PlanHolds = _starts.Holds,
+            PlanFailed = _starts.Failed,
+            PlanRefusal = _starts.WhyNot(mods),
+            LastCrash = _starts.LastCrash
+        };
     }
 
     private static ModNote HeldNote(string guid) => new(guid, true, SwitchNotes.HeldByStartPlan());
