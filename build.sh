@@ -10,9 +10,12 @@ dotnet build tests/App.Tests/App.Tests.vbproj
 dotnet build tests/MainForm.Tests/MainForm.Tests.vbproj
 dotnet build src/Core/Core.csproj
 dotnet build examples/HostExample/HostExample.csproj
+dotnet build src/MenuMod/MenuMod.csproj
+dotnet build examples/MenuModExample/MenuModExample.csproj
 
 xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/net48/App.Tests.dll -noshadow
 xvfb-run -a mono "$XUNIT" tests/MainForm.Tests/bin/Debug/net48/MainForm.Tests.dll -noshadow
 dotnet test tests/Core.Tests/Core.Tests.csproj
 dotnet test tests/Page.Tests/Page.Tests.csproj
 dotnet test tests/Adapters.Tests/Adapters.Tests.csproj
+dotnet test tests/MenuMod.Tests/MenuMod.Tests.csproj

@@ -589,7 +589,7 @@ namespace ModManager
                     if (!string.IsNullOrEmpty(d.GroupNote)) Line(d.GroupNote, 21f, Ui.Muted);
                 }
                 lastGroup = d.Group;
-                if (d.Rarity != RarityMode.None) AddRarity(d);
+                if (d.Rarity != RarityKind.None) AddRarity(d);
                 else AddOption(d);
             }
         }
@@ -597,7 +597,7 @@ namespace ModManager
         // rarity values of zero or less read as "never", and whole steps lose their decimals
         private static string ShowNum(OptionDef d, double v)
         {
-            if (d.Rarity != RarityMode.None && v <= 0) return "never";
+            if (d.Rarity != RarityKind.None && v <= 0) return "never";
             bool whole = d.Step >= 1 && Math.Abs(d.Step - Math.Round(d.Step)) < 1e-9;
             return d.Prefix + v.ToString(whole ? "0" : "0.##", CultureInfo.InvariantCulture) + d.Suffix;
         }

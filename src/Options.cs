@@ -360,7 +360,9 @@ namespace ModManager
             {
                 if (c == null || c == component) continue;
                 if (!c.gameObject.scene.IsValid()) continue;                    // a prefab asset is not in a scene
-                if (!IsInstanceOf(c.gameObject.name, item.prefab.name)) continue;
+                var owner = c.transform;                                        // the component may sit on a child of the copy
+                while (owner != null && !IsInstanceOf(owner.name, item.prefab.name)) owner = owner.parent;
+                if (owner == null) continue;
                 Set(c, field, v, d.Multiply, baseValue);
                 live++;
             }

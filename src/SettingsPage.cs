@@ -339,7 +339,7 @@ namespace ModManager
                     if (!string.IsNullOrEmpty(o.GroupNote)) Line(o.GroupNote, 21f, Ui.Muted);
                 }
                 group = o.Group;
-                if (o.Rarity != RarityKind.Off) AddRarity(o); else AddOption(o);
+                if (o.Rarity != RarityKind.None) AddRarity(o); else AddOption(o);
             }
         }
 
@@ -348,7 +348,7 @@ namespace ModManager
         // zero rarity weight.
         static string ShowNum(OptionDef o, double v)
         {
-            if (o.Rarity != RarityKind.Off && v <= 0.0) return "never";
+            if (o.Rarity != RarityKind.None && v <= 0.0) return "never";
             bool whole = o.Step >= 1.0
                 && System.Math.Abs(o.Step - System.Math.Round(o.Step)) < 1e-9;
             return o.Prefix + v.ToString(whole ? "0" : "0.##",
@@ -415,7 +415,7 @@ namespace ModManager
             var controlRow = Ui.Node("Control", card.rectTransform);
             var cr = Ui.HGroup(controlRow.gameObject, 16f, null, TextAnchor.MiddleRight);
             cr.childForceExpandHeight = false;
-            if (o.Kind == OptKind.Slider)
+            if (o.Kind == OptKind.Number)
             {
                 var val = Ui.Text(controlRow, "", 30f, Ui.Dark, TMPro.TextAlignmentOptions.Right, false);
                 Ui.Size(val.gameObject, 100f, 44f, -1, -1);
@@ -456,7 +456,7 @@ namespace ModManager
         static string Pretty(OptionDef o, string v)
         {
             if (o.Kind == OptKind.Toggle) return v == "true" ? "on" : "off";
-            if (o.Kind != OptKind.Slider) return v;
+            if (o.Kind != OptKind.Number) return v;
             double d;
             return double.TryParse(v, System.Globalization.NumberStyles.Float,
                 System.Globalization.CultureInfo.InvariantCulture, out d) ? ShowNum(o, d) : v;

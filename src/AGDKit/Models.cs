@@ -40,7 +40,7 @@ namespace AGDKit
             mat.DisableKeyword("_SMOOTHNESS_TEXTURE_ALBEDO_CHANNEL_A");
             if (normalMap != null)
             {
-                mat.SetTexture("_BumpMap", Art.Texture(normalMap, normal: true));
+                mat.SetTexture("_BumpMap", Art.Texture(normalMap, linear: true));
                 mat.EnableKeyword("_NORMALMAP");
             }
             else
