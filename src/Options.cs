@@ -67,6 +67,7 @@ namespace ModManager
 
         public static List<OptionDef> Defs { get { return _defs; } }
         public static bool FromHost { get { return _remote != null; } }
+        public static Dictionary<string, string> Remote { get { return _remote; } }   // the host's lobby values, or null
         public static int Version { get { return _version; } }   // bumped when the effective values change
 
         private static string FilePath { get { return Path.Combine(AGDKit.Kit.DataDir, "options.json"); } }
@@ -215,7 +216,7 @@ namespace ModManager
         }
 
         // ------------------------------------------------------------------
-        // Lobby sync: the host's host-scope values, nothing else.
+        // Lobby sync: the host's host-scope values and perk tiers, nothing else.
 
         public static Dictionary<string, string> HostValues()
         {
@@ -226,6 +227,7 @@ namespace ModManager
                 string v = Own(d);
                 if (v != d.DefaultText) map[d.Key] = v;
             }
+            foreach (var kv in PerkTiers.HostValues()) map[kv.Key] = kv.Value;   // the host's perk tiers go along
             return map;
         }
         public static void SetRemote(Dictionary<string, string> map)

@@ -1,5 +1,6 @@
 using System.IO;
 using AGD.Modding;
+using AGD.ModAPI;
 using UnityEngine;
 
 namespace MenuModExample
@@ -7,8 +8,21 @@ namespace MenuModExample
     // A crate's own script in the game: the stat hooks reach its health.
     public class Breakable : MonoBehaviour { public float health = 50; }
 
-    // What the game has when its loader starts mods: a game folder with Mods/ (copied from this example), the
-    // design database (a Sword, the Crates mod's crate, one perk) with a crate already in the scene, and the scan.
+    // The Crates mod's own plug-in: its crate is in the design data already, its perk it adds through the loader.
+    public class CratesPlugin
+    {
+        public void OnEnable(IModContext context)
+        {
+            var perk = ScriptableObject.CreateInstance<Game.Perk>();
+            perk.name = context.ModId + "_Sturdy";
+            context.RegisterPerk("Sturdy", perk, new ModPerkMetadata { Title = "Sturdy crates" });
+        }
+        public void OnDisable() { }
+    }
+
+    // What the game has when its loader starts mods: a game folder with Mods/ (copied from this example), Steam, the
+    // main menu scene, the design database (a Sword, the Crates mod's crate, one perk) with a crate already in the
+    // scene, and the scan.
     public class ExampleGame
     {
         public string Root, ModsFolder;
@@ -20,6 +34,8 @@ namespace MenuModExample
         {
             StandIn.Reset();
             StandIn.DataPath = Path.Combine(root, "persistent");
+            Steamworks.SteamAPI.Init();
+            Menus.MainMenuScene.Load();
             var g = new ExampleGame { Root = root, ModsFolder = Path.Combine(root, "Mods") };
             if (Directory.Exists(g.ModsFolder)) Directory.Delete(g.ModsFolder, true);
             Copy(Path.Combine(System.AppContext.BaseDirectory, "Mods"), g.ModsFolder);
@@ -60,8 +76,8 @@ namespace MenuModExample
 
         public DiscoveredMod Mod(string id) => System.Linq.Enumerable.First(LocalModProvider.Mods, m => m.ModId == id);
 
-        /// <summary>The loader enables a mod's plug-in; here every mod's plug-in is the menu mod's entry.</summary>
-        public LoadedModPlugin Enable(string id) => ModAssemblyLoader.Enable(Mod(id), new ModManager.ModEntry());
+        /// <summary>The loader enables a mod's plug-in: the one given, else the menu mod's entry.</summary>
+        public LoadedModPlugin Enable(string id, object plugin = null) => ModAssemblyLoader.Enable(Mod(id), plugin ?? new ModManager.ModEntry());
 
         public float Health(GameObject crate) => crate.transform.Find("Body").GetComponent<Breakable>().health;
     }

@@ -4,15 +4,17 @@ using UnityEngine;
 
 namespace ModManager
 {
-    // What the game's mod loader enables: the kit, the per-mod options and their lobby sync, all undone on disable.
+    // What the game's mod loader enables: the kit, the per-mod options, perk tiers and their lobby sync, and the MODS
+    // entry of the main menu, all undone on disable.
     public class ModEntry
     {
         public void OnEnable(IModContext context)
         {
             Kit.Init(context);
             Options.Load();
+            PerkTiers.Load();
             Kit.Host.AddComponent<Driver>();
-            Kit.OnShutdown(() => { OptionsNet.Unregister(); Options.Unload(); });
+            Kit.OnShutdown(() => { MenuHook.Uninstall(); OptionsNet.Unregister(); Options.Unload(); PerkTiers.Unload(); Pending.Clear(); });
         }
 
         public void OnDisable() { Kit.Shutdown(); }
@@ -23,7 +25,9 @@ namespace ModManager
             {
                 OptionsNet.Poll();
                 Options.Tick();
-                // the main menu's MODS entry (MenuHook) is installed from here once the menu is ready
+                PerkTiers.Tick();
+                // the MODS entry, once the main menu is built and again after it is loaded anew
+                if (!MenuHook.Installed() && MenuHook.Ready(out _)) { MenuHook.Uninstall(); MenuHook.Install(); }
             }
         }
     }

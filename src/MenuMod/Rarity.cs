@@ -34,7 +34,7 @@ namespace ModManager
             {
                 ModId = modId, Id = "rarity." + it.name, Label = shortName.Replace('_', ' '), Group = "Rarity",
                 Kind = OptKind.Number, Min = 0, Max = 5, Step = 0.5, Default = 1, Suffix = "x",
-                Rarity = RarityKind.Item, Icon = it.icon,
+                Rarity = RarityKind.Item, Icon = it.icon, GroupNote = "How often a deal offers each weapon: 1x as the game does, never at 0.",
             });
         }
     }

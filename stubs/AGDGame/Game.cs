@@ -39,7 +39,7 @@ namespace Items
 
 namespace Game
 {
-    public enum PerkCategory { Common, Uncommon, Rare, Epic, Legendary }
+    public enum PerkCategory { Common, Uncommon, Rare, Epic, Legendary, Mythic }
     public class ItemTag : ScriptableObject { }
     public class Perk : ScriptableObject
     {
@@ -157,6 +157,7 @@ namespace Menus
         static void Button(string label, Transform layout, UnityEngine.Events.UnityAction click)
         {
             var go = new GameObject(label + " Main Menu Button", typeof(RectTransform));
+            go.SetActive(false);    // a scene's objects wake with their saved fields in place
             go.transform.SetParent(layout, false);
             var b = go.AddComponent<Button>();
             b.targetGraphic = go.AddComponent<Image>();
@@ -167,6 +168,7 @@ namespace Menus
             text.transform.SetParent(go.transform, false);
             text.AddComponent<TextMeshProUGUI>().fontSize = 48;
             go.AddComponent<GameObjectLocalizer>().Text = label.ToUpperInvariant();
+            go.SetActive(true);
         }
     }
 }

@@ -1,6 +1,6 @@
 // Stand-in for the game's mod loader: AGD.Modding finds the mods in a mods folder (each folder's mod.json: "id",
 // "name", "version", "enabled") and enables their plug-ins, calling OnEnable(IModContext) and later OnDisable();
-// AGD.ModAPI is what a mod sees of it. Scan, Enable and Disable are what the game does at start and on unload.
+// ModPaths names the Mods folder; AGD.ModAPI is what a mod sees of it. Scan, Enable and Disable are what the game does at start and on unload.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -39,6 +39,12 @@ namespace AGD.Modding
         public string ContentHash { get; set; }
     }
 
+    public static class ModPaths
+    {
+        /// <summary>The game's Mods folder, where mods are installed (the one last scanned).</summary>
+        public static string InstallModsPath { get; internal set; }
+    }
+
     public static class LocalModProvider
     {
         public static IReadOnlyList<DiscoveredMod> Mods { get; private set; } = new List<DiscoveredMod>();
@@ -47,6 +53,7 @@ namespace AGD.Modding
         public static IReadOnlyList<DiscoveredMod> Scan(string modsFolder)
         {
             var list = new List<DiscoveredMod>();
+            ModPaths.InstallModsPath = modsFolder;
             foreach (var dir in Directory.Exists(modsFolder) ? Directory.GetDirectories(modsFolder).OrderBy(d => d, StringComparer.Ordinal) : Enumerable.Empty<string>())
             {
                 var file = Path.Combine(dir, "mod.json");

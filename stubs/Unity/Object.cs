@@ -447,7 +447,7 @@ namespace UnityEngine
         public static RuntimeAnimatorController Controller(string name, params AnimationClip[] clips)
             => new RuntimeAnimatorController { name = name, clips = clips.ToList() };
 
-        /// <summary>Forgets every object, the clock and the input state (between tests).</summary>
+        /// <summary>Forgets every object and the input state (between tests); the clock runs on.</summary>
         public static void Reset()
         {
             foreach (var o in Object.Live.ToList()) o.destroyed = true;
@@ -476,7 +476,7 @@ namespace UnityEngine
             unscaledDeltaTime = dt; unscaledTime += dt; realtimeSinceStartup += dt;
             deltaTime = dt * timeScale; time += deltaTime; frameCount++;
         }
-        internal static void Reset() { time = deltaTime = unscaledTime = unscaledDeltaTime = realtimeSinceStartup = 0; frameCount = 0; timeScale = 1; }
+        internal static void Reset() { deltaTime = unscaledDeltaTime = 0; timeScale = 1; }   // the clock runs on, as a process's does
     }
 
     public static class Screen

@@ -1,6 +1,6 @@
 // Stand-in for UnityEngine's Transform, RectTransform (anchors, pivot, sizeDelta; rect and position worked out from
 // the parent's rect as Unity does, a root canvas spanning the screen) and RectTransformUtility (screen-space overlay:
-// screen points are world points). No layout pass: layout groups keep their settings only.
+// screen points are world points). The layout groups' pass is in UI.cs.
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,7 +1,8 @@
 // Stand-in for UnityEngine.Events (UnityEvent, UnityAction), uGUI's UnityEngine.EventSystems (EventSystem,
 // pointer/drag/submit handlers, ExecuteEvents) and UnityEngine.UI (Canvas parts, Graphic, Image, Selectable, Button,
 // Toggle, Slider, ScrollRect, layout groups and elements, masks). Controls keep their state and fire their events
-// as Unity's do; a click, submit or drag arrives through ExecuteEvents. Nothing is drawn or laid out.
+// as Unity's do; a click, submit or drag arrives through ExecuteEvents. Nothing is drawn; Canvas.ForceUpdateCanvases
+// and LayoutRebuilder run a short layout pass (Layout, below), and a ScrollRect moves its content.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -169,8 +170,11 @@ namespace UnityEngine
         public Camera worldCamera { get; set; }
         public bool isRootCanvas => transform.parent == null || transform.parent.GetComponentInParent<Canvas>(true) == null;
         public Canvas rootCanvas { get { Canvas c = this; for (var t = transform.parent; t != null; t = t.parent) { var p = t.gameObject.GetComponent<Canvas>(); if (p != null) c = p; } return c; } }
-        /// <summary>Nothing is laid out or drawn here, so there is nothing to bring up to date.</summary>
-        public static void ForceUpdateCanvases() { }
+        /// <summary>Lays out every active root canvas (nothing is drawn).</summary>
+        public static void ForceUpdateCanvases()
+        {
+            foreach (var c in FindObjectsOfType<Canvas>().Where(c => c.isRootCanvas).ToList()) UI.Layout.Run((RectTransform)c.transform);
+        }
     }
 
     public sealed class CanvasGroup : Behaviour
@@ -407,7 +411,17 @@ namespace UnityEngine.UI
         public Scrollbar horizontalScrollbar { get; set; }
         public ScrollbarVisibility verticalScrollbarVisibility { get; set; }
         public ScrollRectEvent onValueChanged { get; set; } = new ScrollRectEvent();
-        public Vector2 normalizedPosition { get => _pos; set { _pos = value; onValueChanged.Invoke(_pos); } }
+        public Vector2 normalizedPosition
+        {
+            get => _pos;
+            set
+            {
+                _pos = value;
+                if (content != null && viewport != null)   // the content's top slides up by the part of its overflow scrolled past
+                    content.anchoredPosition = new Vector2(content.anchoredPosition.x, (1f - _pos.y) * Mathf.Max(0f, content.rect.height - viewport.rect.height));
+                onValueChanged.Invoke(_pos);
+            }
+        }
         public float verticalNormalizedPosition { get => _pos.y; set => normalizedPosition = new Vector2(_pos.x, Mathf.Clamp01(value)); }
         public float horizontalNormalizedPosition { get => _pos.x; set => normalizedPosition = new Vector2(Mathf.Clamp01(value), _pos.y); }
         public void StopMovement() { }
@@ -476,8 +490,96 @@ namespace UnityEngine.UI
     }
     public static class LayoutRebuilder
     {
-        /// <summary>No layout pass runs here; the groups keep their settings.</summary>
-        public static void ForceRebuildLayoutImmediate(RectTransform layoutRoot) { }
+        public static void ForceRebuildLayoutImmediate(RectTransform layoutRoot) => Layout.Run(layoutRoot);
         public static void MarkLayoutForRebuild(RectTransform rect) { }
+    }
+
+    // The layout pass, uGUI's in short: a horizontal or vertical group gives each child its preferred size along its
+    // axis (a LayoutElement's, a text's, or the child's own group's) and the spare room to the flexible ones (all of them
+    // when forced to expand), across it the group's inner size when forced to expand or flexible, else the preferred
+    // size, aligned; a grid places fixed cells by rows; a content size fitter gives its object its preferred height.
+    internal static class Layout
+    {
+        public static void Run(RectTransform rt)
+        {
+            var fit = rt.GetComponent<ContentSizeFitter>();
+            if (fit != null && fit.verticalFit == ContentSizeFitter.FitMode.PreferredSize) rt.sizeDelta = new Vector2(rt.sizeDelta.x, Pref(rt, 1));
+            var g = rt.GetComponent<LayoutGroup>();
+            if (g is HorizontalOrVerticalLayoutGroup hv) Line(rt, hv, hv is VerticalLayoutGroup ? 1 : 0);
+            if (g is GridLayoutGroup grid)
+            {
+                int cols = Math.Max(1, grid.constraintCount), i = 0;
+                foreach (var k in Kids(rt))
+                {
+                    Place(k, grid.padding.left + i % cols * (grid.cellSize.x + grid.spacing.x), grid.padding.top + i / cols * (grid.cellSize.y + grid.spacing.y), grid.cellSize.x, grid.cellSize.y);
+                    i++;
+                }
+            }
+            foreach (var c in rt.children.OfType<RectTransform>().Where(c => c.gameObject.activeSelf).ToList()) Run(c);
+        }
+
+        static List<RectTransform> Kids(RectTransform rt)
+            => rt.children.OfType<RectTransform>().Where(c => c.gameObject.activeSelf && !(c.GetComponent<LayoutElement>()?.ignoreLayout ?? false)).ToList();
+
+        static float Flex(RectTransform rt, int axis)
+        {
+            var le = rt.GetComponent<LayoutElement>();
+            return le == null ? 0 : Math.Max(0, axis == 0 ? le.flexibleWidth : le.flexibleHeight);
+        }
+
+        static float Pref(RectTransform rt, int axis)
+        {
+            var le = rt.GetComponent<LayoutElement>();
+            float min = le == null ? -1 : axis == 0 ? le.minWidth : le.minHeight, pref = le == null ? -1 : axis == 0 ? le.preferredWidth : le.preferredHeight;
+            if (pref >= 0) return Math.Max(pref, min);
+            float own = 0;
+            var g = rt.GetComponent<LayoutGroup>();
+            var text = rt.GetComponent<TMPro.TMP_Text>();
+            if (g is HorizontalOrVerticalLayoutGroup hv)
+            {
+                var kids = Kids(rt).Select(k => Pref(k, axis)).ToList();
+                bool along = hv is VerticalLayoutGroup == (axis == 1);
+                own = (axis == 0 ? hv.padding.horizontal : hv.padding.vertical)
+                    + (along ? kids.Sum() + hv.spacing * Math.Max(0, kids.Count - 1) : kids.DefaultIfEmpty(0).Max());
+            }
+            else if (g is GridLayoutGroup grid)
+            {
+                int n = Kids(rt).Count, cols = Math.Max(1, grid.constraintCount), rows = (n + cols - 1) / cols;
+                own = axis == 0 ? grid.padding.horizontal + cols * grid.cellSize.x + (cols - 1) * grid.spacing.x
+                                : grid.padding.vertical + rows * grid.cellSize.y + Math.Max(0, rows - 1) * grid.spacing.y;
+            }
+            else if (text != null) own = axis == 0 ? text.preferredWidth : text.preferredHeight;
+            return Math.Max(own, min);
+        }
+
+        static void Line(RectTransform rt, HorizontalOrVerticalLayoutGroup g, int axis)
+        {
+            var kids = Kids(rt);
+            var size = rt.rect.size;
+            float inner = (axis == 0 ? size.x - g.padding.horizontal : size.y - g.padding.vertical) - g.spacing * Math.Max(0, kids.Count - 1);
+            float across = axis == 0 ? size.y - g.padding.vertical : size.x - g.padding.horizontal;
+            bool expand = axis == 0 ? g.childForceExpandWidth : g.childForceExpandHeight, expandAcross = axis == 0 ? g.childForceExpandHeight : g.childForceExpandWidth;
+            var prefs = kids.Select(k => Pref(k, axis)).ToList();
+            var flex = kids.Select(k => expand ? Math.Max(1, Flex(k, axis)) : Flex(k, axis)).ToList();
+            float spare = Math.Max(0, inner - prefs.Sum()), total = flex.Sum();
+            int col = (int)g.childAlignment % 3, row = (int)g.childAlignment / 3;
+            float pos = (axis == 0 ? g.padding.left : g.padding.top) + (total > 0 ? 0 : spare * (axis == 0 ? col : row) / 2f);
+            for (int i = 0; i < kids.Count; i++)
+            {
+                float len = prefs[i] + (total > 0 ? spare * flex[i] / total : 0), a = Pref(kids[i], 1 - axis);
+                float cross = expandAcross || Flex(kids[i], 1 - axis) > 0 || a <= 0 ? across : Math.Min(a, across);
+                float at = (axis == 0 ? g.padding.top : g.padding.left) + (across - cross) * (axis == 0 ? row : col) / 2f;
+                if (axis == 0) Place(kids[i], pos, at, len, cross); else Place(kids[i], at, pos, cross, len);
+                pos += len + g.spacing;
+            }
+        }
+
+        // x from the parent's left edge, y down from its top edge.
+        static void Place(RectTransform c, float x, float y, float w, float h)
+        {
+            c.anchorMin = c.anchorMax = new Vector2(0, 1);
+            c.sizeDelta = new Vector2(w, h);
+            c.anchoredPosition = new Vector2(x + c.pivot.x * w, -(y + (1 - c.pivot.y) * h));
+        }
     }
 }

@@ -26,9 +26,9 @@ namespace MenuMod.Tests
             var root = Path.Combine(Path.GetTempPath(), "menumod-tests", Guid.NewGuid().ToString("N"));
             Game = ExampleGame.Start(root);
         }
-        protected LoadedModPlugin Enable(string id = "modmanager")
+        protected LoadedModPlugin Enable(string id = "modmanager", object plugin = null)
         {
-            var p = Game.Enable(id) ?? throw new Exception(ModAssemblyLoader.LastLoadError);
+            var p = Game.Enable(id, plugin) ?? throw new Exception(ModAssemblyLoader.LastLoadError);
             _on.Add(p);
             StandIn.Tick();
             return p;
