@@ -12,9 +12,12 @@ dotnet build src/Core/Core.csproj
 dotnet build examples/HostExample/HostExample.csproj
 dotnet build src/MenuMod/MenuMod.csproj
 dotnet build examples/MenuModExample/MenuModExample.csproj
+dotnet build src/Workshop/Workshop.csproj
+dotnet build tests/Workshop.Tests/Workshop.Tests.csproj
 
 xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/net48/App.Tests.dll -noshadow
 xvfb-run -a mono "$XUNIT" tests/MainForm.Tests/bin/Debug/net48/MainForm.Tests.dll -noshadow
+xvfb-run -a mono "$XUNIT" tests/Workshop.Tests/bin/Debug/net48/Workshop.Tests.dll -noshadow
 dotnet test tests/Core.Tests/Core.Tests.csproj
 dotnet test tests/Page.Tests/Page.Tests.csproj
 dotnet test tests/Adapters.Tests/Adapters.Tests.csproj

@@ -304,7 +304,6 @@ namespace ModManager
 
         private void kryptonButton1_Click(object sender, EventArgs e)
         {
-            string fileContent = string.Empty;
             string filePath = string.Empty;
 
             using(OpenFileDialog openFileDialog = new OpenFileDialog())
@@ -323,8 +322,6 @@ namespace ModManager
                     this.ModPreviewImage.Image = Image.FromFile(filePath);
                 }
             }
-
-            MessageBox.Show(fileContent, "File Content at path: " + filePath, MessageBoxButtons.OK);
         }
 
         #endregion

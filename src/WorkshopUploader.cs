@@ -1,8 +1,6 @@
-using Facepunch.Steamworks;
 using System;
 using System.Windows.Forms;
 using System.IO;
-using Facepunch.Steamworks.Data;
 using System.Text;
 using ComponentFactory.Krypton.Toolkit;
 using Ionic.Zip;
@@ -46,7 +44,7 @@ namespace ModManager
 			ShowInExplorer.Click += ShowExplorer;
 			RefreshButton.Click += (sender, args) => RefreshTreeView();
 
-			mainNodeContextMenu.MenuItems.Add(RefreshButton);
+			mainNodeContextMenu.MenuItems.Add("Refresh", (sender, args) => RefreshTreeView());
 			mainNodeContextMenu.MenuItems.Add(ContextAddMenuItem);
 			ContextAddMenuItem.MenuItems.Add(AddIcon);
 			AddIcon.Click += (sender, args) => AddImage(sender, args, ModContentType.Icon);
@@ -155,7 +153,7 @@ namespace ModManager
 						using (var textFileCreate = new StreamWriter(finalPath))
 						{
 							textFileCreate.WriteLine("{");
-							textFileCreate.WriteLine("    \"itemtype\" : \"misc\",\r\n    \"id\" : \"" + fileName + "\",\r\n    \"name\" : \"" + fileName + "\",\r\n    \"desc\" : \"Item Description\",\r\n    \"icon\" : \"IconFile\",\r\n    \"buy\" : 1000,\r\n    \"sell\" : 500,\r\n    \"stacksTo\" : 90,\r\n    \"clothTemplate\" : \"ClothingPrefabName\",\r\n    \"vTemplate\" : \"VisualPrefabName\",\r\n    \"pickTemplate\" : \"PickupPrefabName\",\r\n    \"visualBind\" :  \"none\",\r\n    \"requires\": \"EventIDRequired\",\r\n    \"hasGlitter\" : false,\r\n    \"alwaysLoad\" : false,\r\n    \"shoppable\" : false,\r\n    \"chestAvailable\" : false,");
+							textFileCreate.WriteLine("    \"itemtype\" : \"misc\",\r\n    \"id\" : \"" + tempNameFinal + "\",\r\n    \"name\" : \"" + tempNameFinal + "\",\r\n    \"desc\" : \"Item Description\",\r\n    \"icon\" : \"IconFile\",\r\n    \"buy\" : 1000,\r\n    \"sell\" : 500,\r\n    \"stacksTo\" : 90,\r\n    \"clothTemplate\" : \"ClothingPrefabName\",\r\n    \"vTemplate\" : \"VisualPrefabName\",\r\n    \"pickTemplate\" : \"PickupPrefabName\",\r\n    \"visualBind\" :  \"none\",\r\n    \"requires\": \"EventIDRequired\",\r\n    \"hasGlitter\" : false,\r\n    \"alwaysLoad\" : false,\r\n    \"shoppable\" : false,\r\n    \"chestAvailable\" : false");
 							textFileCreate.WriteLine("}");
 						}
 						break;
@@ -234,14 +232,14 @@ namespace ModManager
 							var finalpath = finalPath + fileName;
 							File.Copy(originalPath, finalpath);
 							RefreshTreeView();
-							return;
+							continue;
 						case ModContentType.Skin:
 							finalPath = EnsureFolderExists("skins") + "\\" + fileNameNoExtension;
 							if (!Directory.Exists(finalPath)) { Directory.CreateDirectory(finalPath); }
 							var finalpathskin = finalPath + fileName;
 							CreateNewSkinFromFile(finalPath, fileNameNoExtension, finalpathskin, originalPath);
 							RefreshTreeView();
-							return;
+							continue;
 					}
 					if (File.Exists(finalPath))
 					{
