@@ -355,8 +355,8 @@ namespace ModManager
                 status = UploadingWindow.ModStatus.Public;
             }
 
-            string tags = String.Empty;
-
+            SerializeInfo();
+            string tags = fileJson.GetString("tags", String.Empty);
 
             Form1.GoUploading(this.modNameTextBox.Text, this.DescriptionTextBox.Text, this.imagePath, WorkshopUploader.currentlyViewingMod, tags, status);
         }

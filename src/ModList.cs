@@ -33,10 +33,7 @@ namespace ModManager
 		{
 			ModGridView.ContextMenuStrip = contextMenuStrip1;
 			ModGridView.MouseClick += new MouseEventHandler(this.dataGridView1_MouseClick);
-			if (Program.IsSteamRunning)
-			{
-				LoadSteamModList();
-			}
+			LoadSteamModList();
 		}
 
 		private void dataGridView1_MouseClick(object sender, MouseEventArgs e)

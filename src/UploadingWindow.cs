@@ -35,8 +35,9 @@ namespace ModManager
             Public
         }
         
-        public void CreateItem(string title, string description, string imagepath, string contentFolder, string stags, ModStatus visibility = ModStatus.Private)
+        public async void CreateItem(string title, string description, string imagepath, string contentFolder, string stags, ModStatus visibility = ModStatus.Private)
         {
+            if (!Program.IsSteamRunning) label1.Text = "Steam is not running: the mod can't be uploaded.";
             if (Program.IsSteamRunning
             && !String.IsNullOrEmpty(title)
             && !String.IsNullOrEmpty(contentFolder)
@@ -92,14 +93,22 @@ namespace ModManager
                     File.Copy(saveToFile, copyFileToDefaultLocation);
                 }
                 
-                AttemptFindWorkshopItem(query, title, description, imagepath, contentFolder, stags, ModStatus.Private);
+                try
+                {
+                    await AttemptFindWorkshopItem(query, title, description, imagepath, contentFolder, stags, visibility);
+                }
+                catch (Exception ex)
+                {
+                    MessageBox.Show("Can't create workshop item!\n\n" + ex.Message, "Error!", MessageBoxButtons.OK, MessageBoxIcon.Error);
+                    Form1.get.GoToModEditor();
+                }
             }
         }
 
         public void ProgressMadeOnAsync(float progress)
         {
-            label1.Text = "Uploading file to steam workshop "+(progress * 12.5f) +" / 100";
-            progressBar1.Value = (int)Math.Floor((decimal)(progress * 100 / 8));
+            label1.Text = "Uploading file to steam workshop "+(progress * 100f) +" / 100";
+            progressBar1.Value = (int)Math.Floor((decimal)(progress * 100));
         }
 
         private async Task AttemptFindWorkshopItem(Query query, string title, string description, string imagepath, string contentFolder, string stags, ModStatus visibility = ModStatus.Private)
@@ -141,8 +150,6 @@ namespace ModManager
                     buildModItem.WithPrivateVisibility();
                     break;
             }
-            
-            buildModItem.WithFriendsOnlyVisibility();
 
             if (!String.IsNullOrEmpty(imagepath))
             {
@@ -159,7 +166,7 @@ namespace ModManager
                 return;
             }
 
-            foreach (var tag in stags.Split(';'))
+            foreach (var tag in stags.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
             {
                 string stag = tag.Trim() ;
 
@@ -168,7 +175,7 @@ namespace ModManager
             }
            
 
-            CreateWorkshopItem(buildModItem);
+            await CreateWorkshopItem(buildModItem);
         }
 
         private async Task CreateWorkshopItem(Editor workshopItem)

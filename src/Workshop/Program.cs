@@ -19,6 +19,18 @@ namespace ModManager
 		[STAThread]
 		static void Main()
 		{
+			Start();
+
+			Application.EnableVisualStyles();
+			Application.SetCompatibleTextRenderingDefault(false);
+			Application.Run(new Form1());
+
+			if (IsSteamRunning) SteamClient.Shutdown();
+		}
+
+		// Connects to Steam if it runs and makes the program's folders.
+		internal static void Start()
+		{
 			try
 			{
 				SteamClient.Init(steamAppId);
@@ -32,12 +44,6 @@ namespace ModManager
 			Directory.CreateDirectory(myCreatedModsBaseFolder);
 			Directory.CreateDirectory(installedModsBaseFolder);
 			Directory.CreateDirectory(packedModsBaseFolder);
-
-			Application.EnableVisualStyles();
-			Application.SetCompatibleTextRenderingDefault(false);
-			Application.Run(new Form1());
-
-			if (IsSteamRunning) SteamClient.Shutdown();
 		}
 	}
 }

@@ -45,7 +45,7 @@ public class WorkshopTests : IDisposable
 		Directory.Delete(root, true);
 	}
 
-	static T Field<T>(object o, string name)
+	internal static T Field<T>(object o, string name)
 	{
 		for (var type = o.GetType(); ; type = type.BaseType)
 		{
@@ -101,7 +101,7 @@ public class WorkshopTests : IDisposable
 
 	// Runs action and answers the modal dialogs it opens, in order: a DialogResult closes a message box,
 	// a string picks a folder or is typed into an input box, a string[] picks files. Returns the messages shown.
-	static string[] Answering(Action action, params object[] replies)
+	internal static string[] Answering(Action action, params object[] replies)
 	{
 		var shown = new List<string>();
 		var answered = new HashSet<Form>();
