@@ -35,7 +35,6 @@ namespace FishNet.Serializing
         readonly BinaryWriter _w;
         public Writer() { _w = new BinaryWriter(Stream); }
         public void WriteString(string s) { _w.Write(s != null); if (s != null) _w.Write(s); }
-        public void WriteInt32(int v) => _w.Write(v);
         public void WriteBoolean(bool v) => _w.Write(v);
         public byte[] GetBuffer() { _w.Flush(); return Stream.ToArray(); }
     }
@@ -90,7 +89,6 @@ namespace FishNet.Managing
         public ClientManager ClientManager { get; private set; }
         public bool IsServerStarted => ServerManager.Started;
         public bool IsClientStarted => ClientManager.Started;
-        public bool IsHostStarted => IsServerStarted && IsClientStarted;
         void Awake() { ServerManager = new ServerManager(this); ClientManager = new ClientManager(this); InstanceFinder.Managers.Add(this); }
         void OnDestroy() { InstanceFinder.Managers.Remove(this); }
     }

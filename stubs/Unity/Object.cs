@@ -1,5 +1,5 @@
 // Stand-in for UnityEngine's object model: Object, GameObject, Component, Behaviour, MonoBehaviour (with Awake,
-// OnEnable, Start, Update, LateUpdate, OnDisable, OnDestroy and coroutines), ScriptableObject, Instantiate/Destroy,
+// OnEnable, Start, Update, OnDisable, OnDestroy), ScriptableObject, Instantiate/Destroy,
 // Application, Debug, Time, Screen, Resources and scenes. StandIn (not Unity's API) ticks frames for a host.
 using System;
 using System.Collections;
@@ -311,34 +311,10 @@ namespace UnityEngine
         public bool isActiveAndEnabled => _enabled && go != null && go.activeInHierarchy;
     }
 
-    public class Coroutine
-    {
-        internal readonly Stack<IEnumerator> stack = new Stack<IEnumerator>();
-        internal float waitUntil;
-        internal Coroutine(IEnumerator e) { stack.Push(e); }
-    }
-    public class YieldInstruction { }
-    public sealed class WaitForSeconds : YieldInstruction { internal readonly float s; public WaitForSeconds(float seconds) { s = seconds; } }
-    public sealed class WaitForEndOfFrame : YieldInstruction { }
-
     public class MonoBehaviour : Behaviour
     {
         internal bool awoken, started;
-        internal List<Coroutine> routines = new List<Coroutine>();
         internal void ResetLife() { awoken = started = false; }
-        internal override void OnCloned(Object source) { routines = new List<Coroutine>(); }
-
-        public Coroutine StartCoroutine(IEnumerator routine)
-        {
-            var c = new Coroutine(routine);
-            routines.Add(c);
-            Lifecycle.Step(this, c);
-            return c;
-        }
-        public void StopCoroutine(Coroutine c) => routines.Remove(c);
-        public void StopAllCoroutines() => routines.Clear();
-        public void Invoke(string method, float time) => Lifecycle.Send(this, method);
-        public static void print(object m) => Debug.Log(m);
     }
 
     // The player loop's messages, sent by name to the scripts that define them, with exceptions logged as Unity does.
@@ -356,7 +332,7 @@ namespace UnityEngine
                 Methods[key] = m;
             }
             if (m == null) return;
-            try { var r = m.Invoke(mb, null); if (r is IEnumerator e && msg == "Start") mb.StartCoroutine(e); }
+            try { m.Invoke(mb, null); }
             catch (TargetInvocationException e) { Debug.LogException(e.InnerException); }
         }
 
@@ -377,28 +353,11 @@ namespace UnityEngine
                 if (mb.destroyed) continue;
                 bool now = mb.isActiveAndEnabled;
                 if (now && !kv.Value) Wake(mb);
-                else if (!now && kv.Value && mb.awoken) { Send(mb, "OnDisable"); mb.routines.Clear(); }
+                else if (!now && kv.Value && mb.awoken) Send(mb, "OnDisable");
             }
         }
         static IEnumerable<MonoBehaviour> Scripts(Transform t)
             => t.gameObject.comps.OfType<MonoBehaviour>().Concat(t.children.ToList().SelectMany(Scripts)).ToList();
-
-        public static void Step(MonoBehaviour mb, Coroutine c)
-        {
-            while (c.stack.Count > 0)
-            {
-                if (Time.time < c.waitUntil) return;
-                var e = c.stack.Peek();
-                bool more;
-                try { more = e.MoveNext(); }
-                catch (Exception ex) { Debug.LogException(ex); mb.routines.Remove(c); return; }
-                if (!more) { c.stack.Pop(); continue; }
-                if (e.Current is IEnumerator inner) { c.stack.Push(inner); continue; }
-                if (e.Current is WaitForSeconds w) c.waitUntil = Time.time + w.s;
-                return;
-            }
-            mb.routines.Remove(c);
-        }
     }
 
     // Not Unity's API: what a host (the game, a test) uses to run frames on the stand-in.
@@ -414,7 +373,7 @@ namespace UnityEngine
         /// <summary>How often Application.Quit was called.</summary>
         public static int Quits { get; internal set; }
 
-        /// <summary>One frame: Start for new scripts, Update, coroutines, LateUpdate, then the frame's Destroy calls.</summary>
+        /// <summary>One frame: Start for new scripts, Update, then the frame's Destroy calls.</summary>
         public static void Tick(float dt = 1f / 60f)
         {
             EndOfFrame();   // what was destroyed between frames is gone before this one
@@ -422,8 +381,6 @@ namespace UnityEngine
             var scripts = Object.Live.OfType<MonoBehaviour>().Where(m => m.isActiveAndEnabled && m.awoken).ToList();
             foreach (var m in scripts) if (!m.started && m.isActiveAndEnabled) { m.started = true; Lifecycle.Send(m, "Start"); }
             foreach (var m in scripts) if (m.started && m.isActiveAndEnabled && !m.destroyed) Lifecycle.Send(m, "Update");
-            foreach (var m in scripts) if (m.isActiveAndEnabled && !m.destroyed) foreach (var c in m.routines.ToList()) Lifecycle.Step(m, c);
-            foreach (var m in scripts) if (m.started && m.isActiveAndEnabled && !m.destroyed) Lifecycle.Send(m, "LateUpdate");
             EndOfFrame();
             InputSystem.InputSystem.EndFrame();
         }
@@ -483,7 +440,6 @@ namespace UnityEngine
     {
         public static int width { get; private set; } = 1920;
         public static int height { get; private set; } = 1080;
-        public static void SetResolution(int w, int h, bool fullscreen) { width = w; height = h; }
     }
 
     public enum LogType { Error, Assert, Warning, Log, Exception }
@@ -511,7 +467,6 @@ namespace UnityEngine
         public static void LogWarning(object m) => Write(m, LogType.Warning);
         public static void LogError(object m) => Write(m, LogType.Error);
         public static void LogException(Exception e) => Write(e, LogType.Exception);
-        public static void LogFormat(string f, params object[] a) => Log(string.Format(f, a));
         static void Write(object m, LogType t)
         {
             string s = m?.ToString() ?? "Null";

@@ -64,14 +64,12 @@ namespace UnityEngine
         public Color GetPixel(int x, int y) { Readable(); return px[Mathf.Clamp(y, 0, h - 1) * w + Mathf.Clamp(x, 0, w - 1)]; }
         public void SetPixel(int x, int y, Color c) { Readable(); if (x >= 0 && y >= 0 && x < w && y < h) px[y * w + x] = c; }
         public Color[] GetPixels() { Readable(); return (Color[])px.Clone(); }
-        public Color32[] GetPixels32() => GetPixels().Select(c => (Color32)c).ToArray();
         public void SetPixels(Color[] colors)
         {
             Readable();
             if (colors.Length != px.Length) throw new ArgumentException("Array size must be at least width*height");
             Array.Copy(colors, px, px.Length);
         }
-        public void SetPixels32(Color32[] colors) => SetPixels(colors.Select(c => (Color)c).ToArray());
         public void Apply() { }
         public void Apply(bool updateMipmaps, bool makeNoLongerReadable = false) { if (makeNoLongerReadable) isReadable = false; }
         public bool Reinitialize(int width, int height) { Alloc(width, height); return true; }
@@ -295,8 +293,6 @@ namespace UnityEngine
         public void SetColor(string n, Color c) => _colors[n] = c;
         public float GetFloat(string n) => _floats.TryGetValue(n, out var f) ? f : 0f;
         public void SetFloat(string n, float f) => _floats[n] = f;
-        public int GetInt(string n) => (int)GetFloat(n);
-        public void SetInt(string n, int v) => SetFloat(n, v);
         public Texture GetTexture(string n) => _textures.TryGetValue(n, out var t) ? t : null;
         public void SetTexture(string n, Texture t) => _textures[n] = t;
         public void EnableKeyword(string k) => _keywords.Add(k);

@@ -44,8 +44,6 @@ namespace TMPro
         public string GetParsedText() => richText ? System.Text.RegularExpressions.Regex.Replace(_text, "<[^>]+>", "") : _text;
         public float preferredWidth => GetParsedText().Length * fontSize * 0.5f;
         public float preferredHeight => (GetParsedText().Split('\n').Length) * fontSize * 1.2f;
-        public void SetText(string t) => text = t;
-        public void ForceMeshUpdate() { }
     }
 
     public class TextMeshProUGUI : TMP_Text { }

@@ -70,7 +70,6 @@ namespace UnityEngine
             if (relativeTo == Space.Self) _lr = _lr * q; else rotation = q * rotation;
         }
         public void Translate(Vector3 d) => localPosition += _lr * d;
-        public void LookAt(Vector3 worldPosition) => rotation = Quaternion.FromToRotation(Vector3.forward, worldPosition - position);
 
         public Transform parent { get => parentT; set => SetParent(value, true); }
         public Transform root { get { var t = this; while (t.parentT != null) t = t.parentT; return t; } }
@@ -88,7 +87,6 @@ namespace UnityEngine
         public void SetAsLastSibling() => SetSiblingIndex(int.MaxValue);
         public void SetAsFirstSibling() => SetSiblingIndex(0);
         public bool IsChildOf(Transform p) { for (var t = this; t != null; t = t.parentT) if (t == p) return true; return false; }
-        public void DetachChildren() { foreach (var c in children.ToList()) c.SetParent(null, true); }
 
         public void SetParent(Transform p) => SetParent(p, true);
         public void SetParent(Transform p, bool worldPositionStays)

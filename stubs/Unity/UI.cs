@@ -210,8 +210,6 @@ namespace UnityEngine.UI
         public RectTransform rectTransform => (RectTransform)transform;
         public Canvas canvas => GetComponentInParent<Canvas>(true);
         public virtual void SetAllDirty() { }
-        public virtual void SetNativeSize() { }
-        public void CrossFadeColor(Color target, float duration, bool ignoreTimeScale, bool useAlpha) => color = target;
     }
     public abstract class MaskableGraphic : Graphic { public bool maskable { get; set; } = true; }
 
@@ -228,7 +226,6 @@ namespace UnityEngine.UI
         public float fillAmount { get => _fill; set => _fill = Mathf.Clamp01(value); }
         float _fill = 1f;
         public float pixelsPerUnitMultiplier { get; set; } = 1f;
-        public override void SetNativeSize() { if (sprite != null) rectTransform.sizeDelta = sprite.rect.size; }
     }
     public class RawImage : MaskableGraphic
     {
@@ -311,7 +308,6 @@ namespace UnityEngine.UI
     {
         internal readonly List<Toggle> toggles = new List<Toggle>();
         public bool allowSwitchOff { get; set; }
-        public IEnumerable<Toggle> ActiveToggles() => toggles.Where(t => t.isOn);
     }
 
     public class Toggle : Selectable, IPointerClickHandler, ISubmitHandler

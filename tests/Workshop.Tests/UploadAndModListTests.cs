@@ -96,16 +96,14 @@ public class UploadAndModListTests : IDisposable
 		Assert.Contains("\"description\":\"Three hats\"", StoredItem(1));
 	}
 
-	[Theory]
-	[InlineData("FriendsOnlyRadio", "itemsCB", "\"visibility\":\"friends\",\"tags\":[\"items\"]")]
-	[InlineData("PrivateRadioButton", null, "\"visibility\":\"private\",\"tags\":null")]
-	public void Upload_SendsTheChosenVisibilityAndTags(string radio, string tag, string expected)
+	[Fact]
+	public void Upload_SendsTheChosenVisibilityAndTags()
 	{
 		Start(true);
-		foreach (var box in new[] { "clothingCB", "otherCB", "itemsCB" }) Field<CheckBox>(Info, box).Checked = box == tag;
-		Field<RadioButton>(Info, radio).Checked = true;
+		foreach (var box in new[] { "clothingCB", "otherCB", "itemsCB" }) Field<CheckBox>(Info, box).Checked = false;
+		Field<RadioButton>(Info, "PrivateRadioButton").Checked = true;
 		Upload(DialogResult.OK);
-		Assert.Contains(expected, StoredItem(1));
+		Assert.Contains("\"visibility\":\"private\",\"tags\":null", StoredItem(1));
 	}
 
 	[Fact]

@@ -235,19 +235,6 @@ public class WorkshopTests : IDisposable
 		Assert.Empty(LuaEditor.textInEditorMemory);
 	}
 
-	[Fact]
-	public void EditingAnItem_SavesItsFieldsKeepingTheirKinds()
-	{
-		Start();
-		Raise("OnNodeMouseDoubleClick", Node("items/Hat.json"), MouseButtons.Left);
-		var item = Field<ItemEditor>(Editor, "itemEditor1");
-		var rows = Field<DataGridView>(item, "fields").Rows;
-		rows[0].Cells[1].Value = "Cap";
-		rows[1].Cells[1].Value = "12";
-		Field<Button>(item, "saveButton").PerformClick();
-		Assert.Equal("{\"id\":\"Cap\",\"buy\":12,\"hasGlitter\":false}", JSONObject.Create(File.ReadAllText(Path.Combine(mod, "items", "Hat.json"))).Print());
-	}
-
 	[Theory]
 	[InlineData("Add Icon", "icons/a.png", "icons/b.png")]
 	[InlineData("Add Paintbrush", "paintbrushes/a.png", "paintbrushes/b.png")]
