@@ -2,8 +2,7 @@
  * Builds the asks to Nexus Mods and reads its answers: the game's mods a page at a time and the
  * file lists of up to ten mods as GraphQL queries, and a file's manifest (the content list of an
  * uploaded file) as plain JSON. The readers never throw; an answer they cannot use comes back as
- * null with a one-line problem. GraphQl and ManifestBase are settable, so a run can be pointed at
- * another server.
+ * null with a one-line problem.
  */
 using System.Globalization;
 using System.Text;
@@ -21,10 +20,10 @@ public static class NexusApi
     public const int PageSize = 80;
 
     /// <summary>Where every GraphQL query is posted.</summary>
-    public static Uri GraphQl { get; set; } = new("https://api.nexusmods.com/v2/graphql");
+    public static Uri GraphQl { get; } = new("https://api.nexusmods.com/v2/graphql");
 
     /// <summary>Where a file's manifest is found, by the file's Uri.</summary>
-    public static Uri ManifestBase { get; set; } = new("https://file-metadata.nexusmods.com/file/nexus-files-s3-meta/");
+    public static Uri ManifestBase { get; } = new("https://file-metadata.nexusmods.com/file/nexus-files-s3-meta/");
 
     /// <summary>The game's numeric id on Nexus Mods, which file lists are asked by.</summary>
     public static int GameId { get; set; }

@@ -154,6 +154,9 @@ public class ConfigFile : IDictionary<ConfigDefinition, ConfigEntryBase>
     public bool SaveOnConfigSet { get; set; } = true;
     public event EventHandler<SettingChangedEventArgs>? SettingChanged;
 
+    /// <summary>Not BepInEx's: the value Save writes for an entry that a host holds at another value for now (null: its own).</summary>
+    public static Func<ConfigEntryBase, string?>? SavedValue { get; set; }
+
     public ConfigEntry<T> Bind<T>(string section, string key, T defaultValue, string description) =>
         Bind(section, key, defaultValue, new ConfigDescription(description));
 
@@ -203,7 +206,7 @@ public class ConfigFile : IDictionary<ConfigDefinition, ConfigEntryBase>
                 text.AppendLine($"## Plugin GUID: {_owner.GUID}");
                 text.AppendLine();
             }
-            var all = _entries.Select(pair => (pair.Key, Entry: (ConfigEntryBase?)pair.Value, Value: pair.Value.GetSerializedValue()))
+            var all = _entries.Select(pair => (pair.Key, Entry: (ConfigEntryBase?)pair.Value, Value: SavedValue?.Invoke(pair.Value) ?? pair.Value.GetSerializedValue()))
                 .Concat(_orphans.Select(pair => (pair.Key, Entry: (ConfigEntryBase?)null, pair.Value)));
             foreach (var section in all.GroupBy(each => each.Key.Section).OrderBy(group => group.Key, StringComparer.Ordinal))
             {

@@ -1,7 +1,8 @@
 // Small working replacement for the ExiledToolkit sibling plug-in: world rules, settings that a
 // world may keep its own value of. A mod registers its entries as rules; while a world is open the
 // entry holds the world's value, and the global value comes back when the world closes or lets go.
-// Values switched in and out for a world are not written to the .cfg file, which keeps the global.
+// Values switched in and out for a world are not written to the .cfg file, which keeps the global;
+// a change to an entry the open world keeps is that world's value.
 using BepInEx.Configuration;
 
 namespace ExiledToolkit;
@@ -12,9 +13,21 @@ public static class WorldRules
     private static readonly Dictionary<string, Dictionary<ConfigEntryBase, string>> Worlds = new();
     private static readonly Dictionary<ConfigEntryBase, string> Globals = new();
     private static string? _world;
+    private static bool _quiet;
+
+    static WorldRules() => ConfigFile.SavedValue = GlobalValue;
 
     public static bool InWorld => _world != null;
-    public static void Register(ConfigEntryBase entry) => Rules.Add(entry);
+
+    public static void Register(ConfigEntryBase entry)
+    {
+        Rules.Add(entry);
+        entry.ConfigFile.SettingChanged += (_, changed) =>
+        {
+            if (!_quiet && changed.ChangedSetting == entry && IsSetByWorld(entry)) Worlds[_world!][entry] = entry.GetSerializedValue();
+        };
+    }
+
     public static bool IsRule(ConfigEntryBase entry) => Rules.Contains(entry);
     public static bool IsSetByWorld(ConfigEntryBase entry) => _world != null && Worlds[_world].ContainsKey(entry);
     public static string? GlobalValue(ConfigEntryBase entry) => Globals.TryGetValue(entry, out var value) ? value : null;
@@ -65,9 +78,9 @@ public static class WorldRules
     private static void Quietly(ConfigEntryBase entry, string value)
     {
         var saving = entry.ConfigFile.SaveOnConfigSet;
-        entry.ConfigFile.SaveOnConfigSet = false;
+        (entry.ConfigFile.SaveOnConfigSet, _quiet) = (false, true);
         try { entry.SetSerializedValue(value); }
-        finally { entry.ConfigFile.SaveOnConfigSet = saving; }
+        finally { (entry.ConfigFile.SaveOnConfigSet, _quiet) = (saving, false); }
     }
 
     internal static void Reset() { Rules.Clear(); Worlds.Clear(); Globals.Clear(); _world = null; }

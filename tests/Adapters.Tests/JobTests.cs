@@ -86,13 +86,20 @@ public class JobTests : World
         Press(KeyCode.V);
         Assert.Contains("Cast = V", Cfg(Fishing));
 
+        var rule = ((BepInEx.Unity.IL2CPP.BasePlugin)BepInEx.Unity.IL2CPP.IL2CPPChainloader.Instance.Plugins[Fishing].Instance!).Config
+            [new BepInEx.Configuration.ConfigDefinition("World", "Fish per day")];
         WorldRules.Open("island");
         Send($"world|{Fishing}|World|Fish per day|keep");
         Assert.Contains("\"world\":{", Script("update"));
+        // An edit while the world keeps the setting is the world's value; the .cfg keeps the global.
+        Send($"set|{Fishing}|World|Fish per day|30");
+        Assert.Contains("Fish per day = 20", Cfg(Fishing));
+        WorldRules.Close();
+        WorldRules.Open("island");
+        Assert.Equal("30", rule.GetSerializedValue());
         Send($"world|{Fishing}|World|Fish per day|global");
-        var rule = ((BepInEx.Unity.IL2CPP.BasePlugin)BepInEx.Unity.IL2CPP.IL2CPPChainloader.Instance.Plugins[Fishing].Instance!).Config
-            [new BepInEx.Configuration.ConfigDefinition("World", "Fish per day")];
         Assert.False(WorldRules.IsSetByWorld(rule));
+        Assert.Equal("20", rule.GetSerializedValue());
     }
 
     [Fact]

@@ -11,7 +11,8 @@ namespace Page.Tests;
 public sealed class PageRun
 {
     public IReadOnlyList<string> Sent { get; }
-    public string Shown { get; }
+    public string Shown => string.Join("\n", Shots);
+    public IReadOnlyList<string> Shots { get; }
 
     public PageRun()
     {
@@ -32,7 +33,7 @@ public sealed class PageRun
         Assert.True(match.Success, "the page wrote no result; Chromium gave:\n" + dom);
         using var json = JsonDocument.Parse(Uri.UnescapeDataString(match.Groups[1].Value));
         Sent = json.RootElement.GetProperty("sent").EnumerateArray().Select(message => message.GetString()).ToList();
-        Shown = string.Join("\n", json.RootElement.GetProperty("shots").EnumerateArray().Select(shot => shot.GetString()));
+        Shots = json.RootElement.GetProperty("shots").EnumerateArray().Select(shot => shot.GetString()).ToList();
     }
 
     private static string Chromium(string file)
@@ -119,6 +120,17 @@ public sealed class PageRoundTripTests(PageRun run) : IClassFixture<PageRun>
         Assert.Contains(new PageCommand.ProfileDelete("Evening"), commands);
         Assert.Contains(new PageCommand.AnswerRound(true), commands);
         Assert.Contains(new PageCommand.Focus(true), commands);
+    }
+
+    [Fact]
+    public void SafeStartNoticeClosesAndRefusalWarningsAndNeedsShowByTheirRules()
+    {
+        var shown = run.Shots[2];
+        Assert.Contains("Close this: they are back on for the next start", shown);
+        Assert.DoesNotContain("Files are still waiting", shown);
+        Assert.Contains("· 1 warning", shown);
+        Assert.DoesNotContain("1 error", shown);
+        Assert.DoesNotContain("Turn on what it needs", shown);
     }
 
     [Theory]

@@ -2,7 +2,7 @@ namespace Page.Tests;
 
 /// <summary>
 /// Hand-made views for the page: the first holds every kind of mod, setting, update, plan and
-/// check the page has controls for; the second holds the other states.
+/// check the page has controls for; the second and third hold the other states.
 /// </summary>
 internal static class PageViews
 {
@@ -118,6 +118,13 @@ internal static class PageViews
         PlanRefusal = StartRefusal.NothingToTurnOff,
     };
 
+    /// <summary>Safe start running with files waiting; Alpha has one warning and what it needs is on.</summary>
+    public static ModsView Third() => new([Mods()[0] with
+    {
+        Relations = [new Relation(RelationKind.Needs, Beta, "Beta Pack", RelationStatus.On, true)],
+        Errors = [new ModProblem(new Problem(ProblemLevel.Warning, "AlphaTools", "Slow wheel", [], [], 1, 0), [])],
+    }], [], false, "F8") { StartPlan = new PlanView.SafeNow([Beta]), PlanRefusal = StartRefusal.FilesWaiting };
+
     public static IReadOnlyList<CatalogItem> Items => [new(5, D("Wood", "木头"), null, 1), new(7, D("Stone", "石头"), null, 1)];
     public static IReadOnlyList<CategoryName> Categories => [new(1, D("Materials", "材料")), new(2, D("Tools", "工具"))];
     public static IReadOnlyList<ListEntry> Pets => [new("cage", D("Bird cage", "鸟笼"), null, D("Birds", "鸟"), null), new("dog", D("Dog", "狗"), null, null, null)];
@@ -139,6 +146,7 @@ internal static class PageViews
                 PageScript.Copied(true), PageScript.Asked(false), PageScript.ProfileCopied("Evening", true),
             ],
             [PageScript.Refresh(Second()), PageScript.BindEnded(), PageScript.Open(Second(), "updates")],
+            [PageScript.Open(Third())],
         ];
     }
 }
