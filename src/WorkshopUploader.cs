@@ -369,7 +369,7 @@ namespace ModManager
 		{
 			treeView1.Nodes.Clear();
 
-			if (textBox1.Text != "" && Directory.Exists(textBox1.Text) && textBox1.Text != modsBaseFolder)
+			if (textBox1.Text != "" && Directory.Exists(textBox1.Text) && textBox1.Text.Replace('/', '\\') != modsBaseFolder.Replace('/', '\\'))
 			{
 				WorkshopUploader.currentlyViewingMod = textBox1.Text;
 				LoadConfigFile(string.Empty);

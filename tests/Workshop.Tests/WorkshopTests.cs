@@ -159,10 +159,13 @@ public class WorkshopTests : IDisposable
 	[Fact]
 	public void OpenModFolder_ShowsItsFilesMakesItsConfigAndIsOpenedAgainAtTheNextStart()
 	{
+		// The program writes the Mods folder with "\" and the folder picker here answers with "/": it is still no mod.
+		WorkshopUploader.modsBaseFolder = root + "\\Mods";
 		Start(false);
 		var choose = Field<Button>(Editor, "selectFolderButton");
-		Assert.Equal(new[] { "Select Directory!!" }, Answering(() => choose.PerformClick(), WorkshopUploader.modsBaseFolder, DialogResult.OK));
+		Assert.Equal(new[] { "Select Directory!!" }, Answering(() => choose.PerformClick(), Path.Combine(root, "Mods"), DialogResult.OK));
 		Assert.Empty(Tree.Nodes);
+		Assert.False(File.Exists(Path.Combine(root, "Mods", "config.json")));
 
 		Answering(() => choose.PerformClick(), mod);
 		Assert.Equal(new[] { "Hat.json", "MyMod", "Q1.json", "config.json", "g_main.lua", "items", "quests" }, TreeFiles().OrderBy(n => n, StringComparer.Ordinal));
