@@ -15,8 +15,13 @@ dotnet build examples/MenuModExample/MenuModExample.csproj
 dotnet build src/Workshop/Workshop.csproj
 dotnet build tests/Workshop.Tests/Workshop.Tests.csproj
 
-xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/net48/App.Tests.dll -noshadow
-xvfb-run -a mono "$XUNIT" tests/MainForm.Tests/bin/Debug/net48/MainForm.Tests.dll -noshadow
+# The VB tests write the registry, which Mono keeps under $HOME/.mono/registry and $MONO_REGISTRY_PATH (else
+# /etc/mono/registry): their runs get a HOME and registry of their own, removed when this script ends.
+VBHOME="$(mktemp -d)"
+trap 'rm -rf "$VBHOME"' EXIT
+VB=(env HOME="$VBHOME" MONO_REGISTRY_PATH="$VBHOME/registry")
+"${VB[@]}" xvfb-run -a mono "$XUNIT" tests/App.Tests/bin/Debug/net48/App.Tests.dll -noshadow
+"${VB[@]}" xvfb-run -a mono "$XUNIT" tests/MainForm.Tests/bin/Debug/net48/MainForm.Tests.dll -noshadow
 xvfb-run -a mono "$XUNIT" tests/Workshop.Tests/bin/Debug/net48/Workshop.Tests.dll -noshadow
 dotnet test tests/Core.Tests/Core.Tests.csproj
 dotnet test tests/Page.Tests/Page.Tests.csproj

@@ -1,7 +1,3 @@
-Imports System.ComponentModel
-Imports System.Reflection
-Imports _220_modmanager
-
 ' Drives mainform through its own handlers, as its events would, on a hand-made server folder,
 ' answering its dialogs as a user would. Runs under Mono with MONO_IOMAP=all (the form builds "\" paths).
 Public Class MainFormTests
