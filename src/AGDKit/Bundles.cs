@@ -33,7 +33,11 @@ namespace AGDKit
                 bundle = null;
                 foreach (var b in AssetBundle.GetAllLoadedAssetBundles())
                     if (b.name == want) { bundle = b; break; }
-                bundle ??= AssetBundle.LoadFromFile(path);
+                if (bundle == null)
+                {
+                    bundle = AssetBundle.LoadFromFile(path);
+                    if (bundle != null) _owned.Add(bundle);
+                }
                 if (bundle == null)
                 {
                     Kit.Warn($"could not load bundle {path} (built with a different Unity version?)");
@@ -42,8 +46,9 @@ namespace AGDKit
                 if (_loaded.Count == 0)
                     Kit.OnShutdown(() =>
                     {
-                        foreach (var b in _loaded.Values) if (b != null) b.Unload(false);
+                        foreach (var b in _loaded.Values) if (b != null && _owned.Contains(b)) b.Unload(false);
                         _loaded.Clear();
+                        _owned.Clear();
                     });
                 _loaded[relative] = bundle;
             }
@@ -51,6 +56,7 @@ namespace AGDKit
         }
 
         private static readonly Dictionary<string, AssetBundle> _loaded = new Dictionary<string, AssetBundle>();
+        private static readonly HashSet<AssetBundle> _owned = new HashSet<AssetBundle>();
     }
 
     /// <summary>Wrapper returned by <see cref="Bundles.Load"/>.</summary>

@@ -154,6 +154,14 @@ namespace MenuMod.Tests
             Assert.Empty(AssetBundle.GetAllLoadedAssetBundles());
             Assert.False(Sfx.IsPlaying(ch));
             Assert.Null(GameObject.Find("AGDKit_crates"));
+
+            // A bundle another mod loaded is reused, and stays loaded when this mod stops.
+            crates = Enable("crates");
+            var other = AssetBundle.LoadFromFile(Kit.Asset("crate.bundle"));
+            Assert.Same(other, Bundles.Load("crate.bundle").Bundle);
+            Disable(crates);
+            Assert.Equal(new[] { other }, AssetBundle.GetAllLoadedAssetBundles());
+            other.Unload(false);
         }
     }
 }
