@@ -76,11 +76,11 @@ public static class GameVersion
     /// <remarks>
     ///  <para>The builds in <paramref name="listedAsWorking"/> are added to the made-for list before
     ///  the check in <see cref="IsMadeFor"/>, so an unknown running game always counts as known to
-    ///  work.</para>
+    ///  work. A mod that lists no made-for versions matches every game, whatever is listed.</para>
     /// </remarks>
     public static bool IsKnownToWork(
         System.Collections.Generic.IReadOnlyList<string> madeFor,
         System.Collections.Generic.IReadOnlyList<string> listedAsWorking,
         string? running) =>
-        IsMadeFor(madeFor.Concat(listedAsWorking).ToList(), running);
+        madeFor.Count == 0 || IsMadeFor(madeFor.Concat(listedAsWorking).ToList(), running);
 }

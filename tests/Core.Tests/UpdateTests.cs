@@ -29,6 +29,14 @@ public class UpdateTests
         Assert.Equal(expected, GameVersion.IsMadeFor(madeFor, running));
 
     [Fact]
+    public void ListedBuildsWidenWhatAModIsKnownToWorkOn()
+    {
+        Assert.True(GameVersion.IsKnownToWork([], ["1.0"], "1.2"));
+        Assert.True(GameVersion.IsKnownToWork(["0.9"], ["1.0"], "1.0"));
+        Assert.False(GameVersion.IsKnownToWork(["0.9"], ["1.0"], "1.2"));
+    }
+
+    [Fact]
     public async Task FollowsTheLatestReleaseRedirects()
     {
         var asked = new List<Uri>();
