@@ -56,7 +56,7 @@ Public Class mainform
                 ' The trailing "\" makes FileInfo.Directory the chosen folder itself, so Name is
                 ' that folder's name.
                 Dim folderInfo As New FileInfo(ofd.Folder & "\")
-                Dim serverName As String = folderInfo.Directory.Name.ToString
+                Dim serverName As String = folderInfo.Directory.Name
                 ' The path is stored with a trailing "\" because every other path appends
                 ' "user\mods\" directly.
                 Me.Text = ofd.Folder & "\"
@@ -138,7 +138,7 @@ Public Class mainform
         Me.lblModVersion.Text = "Version: Nothing selected"
     End Sub
 
-    Private Sub Button1_Click(sender As Object, e As EventArgs) Handles btnClearAppSettings.Click
+    Private Sub btnClearAppSettings_Click(sender As Object, e As EventArgs) Handles btnClearAppSettings.Click
         ' handles clearing the app user settings in case needed
         Dim result As DialogResult = MsgBox("This will only clear the internal settings - not your mods. Do you wish to proceed? The app will restart.", MsgBoxStyle.YesNo)
         If result = MsgBoxResult.Yes Then
@@ -166,32 +166,32 @@ Public Class mainform
         If panelInstalled.Controls.Count > 0 Then
         Dim serverName As String = ""
         Dim folderInfo As New FileInfo(My.Settings.configServerPath)
-        Dim serverFolder As String = folderInfo.Directory.Name.ToString
+        Dim serverFolder As String = folderInfo.Directory.Name
         ' This keeps the parent of the server folder and drops the folder name plus 2 characters
         ' for the separator and trailing backslash. For example, "C:\Games\Server\" (16 chars)
         ' minus "Server" (6) minus 2 leaves "C:\Games". It relies on configServerPath ending in
         ' "\".
-        Dim sPanel As String = My.Settings.configServerPath.Substring(0, My.Settings.configServerPath.Length - serverFolder.Length - 2)
+        Dim serverParentPath As String = My.Settings.configServerPath.Substring(0, My.Settings.configServerPath.Length - serverFolder.Length - 2)
             Dim numOfMods As Integer
             ' Only mod labels are added to the panel, so the control count equals the number of
             ' mods.
             numOfMods = panelInstalled.Controls.Count
-            Dim receivingDir As String = String.Format("{0}\Exported Modlist.txt", Environment.CurrentDirectory)
+            Dim exportFile As String = String.Format("{0}\Exported Modlist.txt", Environment.CurrentDirectory)
             Dim boxResult As DialogResult = MsgBox(String.Format("Export {0} mods?", numOfMods), MsgBoxStyle.YesNo)
             If boxResult = DialogResult.Yes Then
                 ' The old export is removed first because the writer below opens in append mode.
-                File.Delete(receivingDir)
-                Dim fileWriter = My.Computer.FileSystem.OpenTextFileWriter(receivingDir, True)
+                File.Delete(exportFile)
+                Dim fileWriter = My.Computer.FileSystem.OpenTextFileWriter(exportFile, True)
                 For Each ctrl As Control In Me.panelInstalled.Controls
                     If TypeOf (ctrl) Is Label Then
                         If ctrl.Name.StartsWith("divLbl") Then
-                            fileWriter.WriteLine(String.Format("{0}", ctrl.Text))
+                            fileWriter.WriteLine(ctrl.Text)
                         End If
                     End If
                 Next
-                fileWriter.WriteLine(String.Format("{0}{1} mods exported from ""{2}""{3}located here: ""{4}""", vbCrLf, numOfMods, My.Settings.configServerName, vbCrLf, sPanel))
+                fileWriter.WriteLine(String.Format("{0}{1} mods exported from ""{2}""{3}located here: ""{4}""", vbCrLf, numOfMods, My.Settings.configServerName, vbCrLf, serverParentPath))
                 fileWriter.Close()
-                Process.Start("explorer.exe", Path.GetFullPath(receivingDir))
+                Process.Start("explorer.exe", Path.GetFullPath(exportFile))
             Else
             End If
         Else

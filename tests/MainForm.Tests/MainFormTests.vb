@@ -196,7 +196,7 @@ Public Class MainFormTests
     Public Sub ClearAppSettings_ResetsTheSettingsAndRestarts()
         Assert.Null(Assembly.GetEntryAssembly()) ' so the restart below cannot start the test runner again
         Start()
-        Dim ex = Record.Exception(Sub() Answering(Sub() Handle("Button1_Click"), DialogResult.Yes))
+        Dim ex = Record.Exception(Sub() Answering(Sub() Handle("btnClearAppSettings_Click"), DialogResult.Yes))
         Assert.IsType(Of NotSupportedException)(ex) ' Application.Restart was reached; a test domain is not restarted
         Assert.Equal({"", ""}, {My.MySettings.Default.configServerPath, My.MySettings.Default.configServerName})
     End Sub
