@@ -124,13 +124,13 @@ Friend Class clsINIFile
     Public Sub FromReader(ByVal theReader As System.IO.TextReader)
         Dim CurrentBlock As String = DefaultBlock
         Dim Text As String
-        Dim Temp2 As Integer
+        Dim EqualsPos As Integer
         ' Loading replaces everything held, including the remembered file name.
         Clean()
         Do While theReader.Peek() >= 0
             Text = theReader.ReadLine()
             ' Settings split at the first "=", so "a=b=c" gives name "a" and value "b=c".
-            Temp2 = InStr(Text, "=")
+            EqualsPos = InStr(Text, "=")
             ' Order matters. Comment markers are tested first, and only at the very start of the
             ' line, so "; a=b" stays a comment.
             If Left(Text, 2) = "//" Then
@@ -139,15 +139,15 @@ Friend Class clsINIFile
             ElseIf Left(Text, 1) = ";" Then
                 'Comment
                 AddComment(CurrentBlock, Text)
-            ElseIf GetContent(Text, "[", "]", 1, 1) <> "" And Temp2 = 0 Then
+            ElseIf GetContent(Text, "[", "]", 1, 1) <> "" And EqualsPos = 0 Then
                 'aha! this is a block!
                 CurrentBlock = GetContent(Text, "[", "]", 1, 1)
                 ' A header line must hold no "=". A repeated header adds no block, and the
                 ' settings that follow join the existing one.
                 AddBlock(CurrentBlock)
-            ElseIf Temp2 > 0 Then
+            ElseIf EqualsPos > 0 Then
                 'This is an attribute
-                AddVariable(CurrentBlock, Mid(Text, 1, Temp2 - 1), Mid(Text, Temp2 + 1))
+                AddVariable(CurrentBlock, Mid(Text, 1, EqualsPos - 1), Mid(Text, EqualsPos + 1))
             ElseIf Text.Trim <> "" Then
                 ' Blank lines are dropped, so Save does not write them back.
                 AddComment(CurrentBlock, Text)

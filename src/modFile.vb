@@ -700,8 +700,8 @@ exit_:
         For Each SubDir As String In Directory.GetDirectories(SourceDir)
             ' getFilename on a folder path yields its last segment, used here as the subfolder
             ' name.
-            Dim SrcDir As String = TargetDir & "\" & getFilename(SubDir)
-            CopyDirectory(SubDir, SrcDir)
+            Dim TrgDir As String = TargetDir & "\" & getFilename(SubDir)
+            CopyDirectory(SubDir, TrgDir)
         Next
 
         For Each SrcFile As String In Directory.GetFiles(SourceDir)
