@@ -125,12 +125,11 @@ namespace ModManager
             Ui.Size(buttons.gameObject, -1, 66, -1, -1);
             Color bg = new Color(0.965f, 0.961f, 0.973f);
             Ui.Pill(buttons, "REFRESH", bg, Ui.Dark, 220, 60, delegate { Load(); Fill(parent, modId, null); }, 27);
-            GameObject c = Ui.Pill(buttons, "CLEAR", bg, Ui.Dark, 190, 60, delegate
+            _clear = Ui.Pill(buttons, "CLEAR", bg, Ui.Dark, 190, 60, delegate
             {
                 Save(modId, null);
                 Recolor(modId);
             }, 27).transform.parent.gameObject;
-            _clear = c;
 
             ScrollRect sr;
             RectTransform list = Ui.Scroll(parent, "Friends", out sr, 8, new RectOffset(6, 6, 6, 10));

@@ -43,8 +43,7 @@ namespace ModManager
         // The main menu layout: the "Main" canvas directly under "Canvases".
         private static Transform LayoutOf()
         {
-            Canvas[] cs = UnityEngine.Object.FindObjectsOfType<Canvas>(true);
-            foreach (Canvas c in cs)
+            foreach (Canvas c in UnityEngine.Object.FindObjectsOfType<Canvas>(true))
             {
                 if (c.name != "Main" || c.transform.parent == null || c.transform.parent.name != "Canvases") continue;
                 return c.transform.Find("VerticalLayoutGroup");
@@ -122,15 +121,15 @@ namespace ModManager
             btnGo.name = "Mods Main Menu Button";
             btnGo.transform.SetSiblingIndex(quit.GetSiblingIndex());
 
-            TextButton enabledText = btnGo.GetComponent<TextButton>();
-            if (enabledText != null) enabledText.enabled = false;
+            TextButton textButton = btnGo.GetComponent<TextButton>();
+            if (textButton != null) textButton.enabled = false;
 
             // Set the label and drop any localizer that would overwrite it.
-            foreach (TMP_Text texts in btnGo.GetComponentsInChildren<TMP_Text>(true)) texts.text = "MODS";
-            Component[] locals = btnGo.GetComponentsInChildren<Component>(true)
+            foreach (TMP_Text text in btnGo.GetComponentsInChildren<TMP_Text>(true)) text.text = "MODS";
+            Component[] localizers = btnGo.GetComponentsInChildren<Component>(true)
                 .Where(c => c != null && (c.GetType().Name == "GameObjectLocalizer" || c.GetType().Name == "LocalizeStringEvent"))
                 .ToArray();
-            foreach (Component loc in locals) UnityEngine.Object.Destroy(loc);
+            foreach (Component localizer in localizers) UnityEngine.Object.Destroy(localizer);
 
             Button btn = btnGo.GetComponent<Button>();
             // Cloned from Credits, so its click listeners are replaced.

@@ -64,10 +64,10 @@ namespace ModManager
         }
 
         public bool HasPerkTiers(string id) { return HasTiers(id); }
-        public bool PreviewDrag(string key, int tier)
+        public bool PerformDrag(string key, int tier)
         {
             Canvas.ForceUpdateCanvases();
-            return _editor != null && _editor.PreviewDrag(key, tier);
+            return _editor != null && _editor.PerformDrag(key, tier);
         }
         public void ScrollDetails(float fromTop)
         {
@@ -194,8 +194,7 @@ namespace ModManager
         {
             Image foot = Ui.Img(parent, "Footer", Ui.Dark, null);
             Ui.Anchor(foot.rectTransform, new Vector2(0, 0), new Vector2(1, 0), new Vector2(.5f, 0f), Vector2.zero, new Vector2(0, FooterH));
-            HorizontalOrVerticalLayoutGroup fg = (HorizontalOrVerticalLayoutGroup)Ui.HGroup(foot.gameObject, 18f, new RectOffset(34, 34, 0, 0), TextAnchor.MiddleLeft);
-            fg.childForceExpandHeight = false;
+            Ui.HGroup(foot.gameObject, 18f, new RectOffset(34, 34, 0, 0), TextAnchor.MiddleLeft).childForceExpandHeight = false;
             _back = Ui.Pill(foot.rectTransform, "BACK", PillBg, Ui.Dark, 220f, 78f, Back, 34f);
             _footMsg = Ui.Text(foot.rectTransform, "", 25f, Ui.Gold, TextAlignmentOptions.Left, true);
             Ui.Size(_footMsg.gameObject, -1, -1, 1, 0);
@@ -208,8 +207,7 @@ namespace ModManager
         private static RectTransform Row(Transform parent, float spacing, float h)
         {
             RectTransform r = Ui.Node("Row", parent);
-            HorizontalOrVerticalLayoutGroup lg = (HorizontalOrVerticalLayoutGroup)Ui.HGroup(r.gameObject, spacing, null, TextAnchor.MiddleLeft);
-            lg.childForceExpandHeight = false;
+            Ui.HGroup(r.gameObject, spacing, null, TextAnchor.MiddleLeft).childForceExpandHeight = false;
             if (h > 0) Ui.Size(r.gameObject, -1, h, -1, -1);
             return r;
         }
@@ -285,8 +283,8 @@ namespace ModManager
 
         private static void Status(DiscoveredMod m, out string status, out Color col)
         {
-            bool queued = Pending.Desired(m);
-            if (Pending.IsQueued(m)) { status = queued ? "ON AFTER RESTART" : "OFF AFTER RESTART"; col = WarnTxt; return; }
+            bool desired = Pending.Desired(m);
+            if (Pending.IsQueued(m)) { status = desired ? "ON AFTER RESTART" : "OFF AFTER RESTART"; col = WarnTxt; return; }
             if (!m.IsValid) { status = "BROKEN"; col = Ui.Bad; return; }
             if (IsLoaded(m)) { status = "RUNNING"; col = GoodTxt; return; }
             if (m.IsEnabled) { status = "FAILED"; col = Ui.Bad; return; }
@@ -310,7 +308,7 @@ namespace ModManager
         private void AddBaseRow()
         {
             Image face = Ui.Card(_listContent, "Mod " + BaseGameId, Ui.RowBg);
-            RectTransform rowT = (RectTransform)face.rectTransform.parent;
+            Transform rowT = face.rectTransform.parent;
             Ui.Size(rowT.gameObject, -1, 104f, -1, -1);
             Transform ed = rowT.Find("Edge");
             _baseEdge = ed != null ? ed.GetComponent<Image>() : null;
@@ -321,7 +319,7 @@ namespace ModManager
             cb.pressedColor = new Color(0.90f, 0.90f, 0.90f);
             rowBtn.colors = cb;
             rowBtn.onClick.AddListener(() => Select(BaseGameId));
-            ((HorizontalOrVerticalLayoutGroup)Ui.HGroup(face.gameObject, 18f, new RectOffset(20, 20, 10, 10), TextAnchor.MiddleLeft)).childForceExpandHeight = false;
+            Ui.HGroup(face.gameObject, 18f, new RectOffset(20, 20, 10, 10), TextAnchor.MiddleLeft).childForceExpandHeight = false;
             RectTransform texts = Ui.Node("Texts", face.rectTransform);
             Ui.VGroup(texts.gameObject, 2f, null, TextAnchor.MiddleLeft);
             Ui.Size(texts.gameObject, -1, -1, 1, 0);
@@ -334,7 +332,7 @@ namespace ModManager
             ListRow row = new ListRow { Mod = m };
             bool own = m.ModId == Kit.ModId;
             Image face = Ui.Card(_listContent, "Mod " + m.ModId, Ui.RowBg);
-            RectTransform rowT = (RectTransform)face.rectTransform.parent;
+            Transform rowT = face.rectTransform.parent;
             Ui.Size(rowT.gameObject, -1, 104f, -1, -1);
             row.Face = face;
             Transform ed = rowT.Find("Edge");
@@ -348,7 +346,7 @@ namespace ModManager
             rowBtn.colors = cb;
             string id = m.ModId;
             rowBtn.onClick.AddListener(() => Select(id));
-            ((HorizontalOrVerticalLayoutGroup)Ui.HGroup(face.gameObject, 18f, new RectOffset(20, 20, 10, 10), TextAnchor.MiddleLeft)).childForceExpandHeight = false;
+            Ui.HGroup(face.gameObject, 18f, new RectOffset(20, 20, 10, 10), TextAnchor.MiddleLeft).childForceExpandHeight = false;
             row.Check = Ui.Checkbox(face.rectTransform, Pending.Desired(m), on =>
             {
                 Pending.Set(m, on);
@@ -470,8 +468,7 @@ namespace ModManager
 
         private static void Tab(Button b, bool on)
         {
-            Image bg = (Image)b.targetGraphic;
-            bg.color = on ? Ui.Red : PillBg;
+            b.targetGraphic.color = on ? Ui.Red : PillBg;
             b.GetComponentInChildren<TMP_Text>().color = on ? Ui.RedText : Ui.Dark;
         }
 
@@ -566,7 +563,7 @@ namespace ModManager
             foreach (KeyValuePair<string, Sprite> e in entries)
             {
                 RectTransform cell = Ui.Node("Cell", grid);
-                ((HorizontalOrVerticalLayoutGroup)Ui.HGroup(cell.gameObject, 14f, null, TextAnchor.MiddleLeft)).childForceExpandHeight = false;
+                Ui.HGroup(cell.gameObject, 14f, null, TextAnchor.MiddleLeft).childForceExpandHeight = false;
                 Ui.SpriteIcon(cell, e.Value, 60f);
                 Ui.Size(Ui.Text(cell, e.Key, 27f, Ui.Dark).gameObject, -1, 60, 1, 0);
             }
@@ -606,8 +603,8 @@ namespace ModManager
         {
             bool locked = Options.FromHost && d.Host;
             Image face = Ui.Card(_detailContent, "Rarity " + d.Id, Ui.RowBg);
-            Ui.Size(((RectTransform)face.rectTransform.parent).gameObject, -1, 84f, -1, -1);
-            ((HorizontalOrVerticalLayoutGroup)Ui.HGroup(face.gameObject, 18f, new RectOffset(20, 24, 8, 8), TextAnchor.MiddleLeft)).childForceExpandHeight = false;
+            Ui.Size(face.rectTransform.parent.gameObject, -1, 84f, -1, -1);
+            Ui.HGroup(face.gameObject, 18f, new RectOffset(20, 24, 8, 8), TextAnchor.MiddleLeft).childForceExpandHeight = false;
             Ui.SpriteIcon(face.rectTransform, d.Icon, 60f);
             Ui.Size(Ui.Text(face.rectTransform, d.Label, 29f, Ui.Dark).gameObject, -1, 44, 1, 0);
             TextMeshProUGUI k = Ui.Text(face.rectTransform, "", 29f, Ui.Dark, TextAlignmentOptions.Right);
@@ -627,8 +624,8 @@ namespace ModManager
         {
             bool locked = Options.FromHost && d.Host;
             Image face = Ui.Card(_detailContent, "Opt " + d.Id, Ui.RowBg);
-            Ui.Size(((RectTransform)face.rectTransform.parent).gameObject, -1f, 96f, -1f, -1f);
-            ((HorizontalOrVerticalLayoutGroup)Ui.HGroup(face.gameObject, 22f, new RectOffset(24, 24, 12, 12), TextAnchor.MiddleLeft)).childForceExpandHeight = false;
+            Ui.Size(face.rectTransform.parent.gameObject, -1f, 96f, -1f, -1f);
+            Ui.HGroup(face.gameObject, 22f, new RectOffset(24, 24, 12, 12), TextAnchor.MiddleLeft).childForceExpandHeight = false;
             RectTransform text = Ui.Node("Text", face.rectTransform);
             Ui.VGroup(text.gameObject, 2f, null, TextAnchor.MiddleLeft);
             Ui.Size(text.gameObject, -1, -1, 1, 0);
@@ -640,7 +637,7 @@ namespace ModManager
             if (locked) Ui.Text(text, "Host's value: " + Pretty(d, Options.Effective(d)), 21f, WarnTxt, TextAlignmentOptions.Left, true);
 
             RectTransform control = Ui.Node("Control", face.rectTransform);
-            ((HorizontalOrVerticalLayoutGroup)Ui.HGroup(control.gameObject, 16f, null, TextAnchor.MiddleRight)).childForceExpandHeight = false;
+            Ui.HGroup(control.gameObject, 16f, null, TextAnchor.MiddleRight).childForceExpandHeight = false;
             if (d.Kind == OptKind.Number)
             {
                 TextMeshProUGUI value = Ui.Text(control, "", 30f, Ui.Dark, TextAlignmentOptions.Right);
@@ -659,9 +656,8 @@ namespace ModManager
             }
             else if (d.Kind == OptKind.Toggle)
             {
-                Action<bool> refresh;
                 Ui.Checkbox(control, (locked ? Options.Effective(d) : Options.Own(d)) == "true",
-                       on => Options.SetOwn(d, on ? "true" : "false"), out refresh, 54f).interactable = !locked;
+                       on => Options.SetOwn(d, on ? "true" : "false"), out _, 54f).interactable = !locked;
             }
             else
             {

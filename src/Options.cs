@@ -475,10 +475,10 @@ namespace ModManager
             var nm = FishNet.InstanceFinder.NetworkManager;
             if (nm != _nm)
             {
-                bool were = _nm != null;
+                bool hadManager = _nm != null;
                 Forget();               // the old manager's state, retired with it
                 _nm = nm;
-                if (were) Options.SetRemote(null);   // the manager changed; start from our own values
+                if (hadManager) Options.SetRemote(null);   // the manager changed; start from our own values
             }
             if (nm == null) return;
 

@@ -220,10 +220,10 @@ namespace ModManager
         public string Selected { get { return _selected; } }
         public bool HasPerkTiers(string id) { return HasTiers(id); }
 
-        public bool PreviewDrag(string key, int tier)
+        public bool PerformDrag(string key, int tier)
         {
             Canvas.ForceUpdateCanvases();
-            return _editor != null && _editor.PreviewDrag(key, tier);
+            return _editor != null && _editor.PerformDrag(key, tier);
         }
 
         public void ScrollDetails(float fromTop)
@@ -275,7 +275,7 @@ namespace ModManager
 
         static void Tab(Button b, bool on)
         {
-            var img = (Image)b.targetGraphic;
+            var img = b.targetGraphic;
             var head = b.GetComponentInChildren<TMPro.TMP_Text>();
             img.color = on ? Ui.Red : PillBg;
             head.color = on ? Ui.RedText : Ui.Dark;
@@ -361,7 +361,7 @@ namespace ModManager
         {
             bool locked = Options.FromHost && o.Host;
             var card = Ui.Card(_detailContent, "Rarity " + o.Id, Ui.RowBg, true);
-            var tile = (RectTransform)card.rectTransform.parent;
+            var tile = card.rectTransform.parent;
             Ui.Size(tile.gameObject, -1, 84f, -1, -1);
             var l = Ui.HGroup(card.gameObject, 18f, new RectOffset(20, 24, 8, 8));
             l.childForceExpandHeight = false;
@@ -388,7 +388,7 @@ namespace ModManager
         {
             bool locked = Options.FromHost && o.Host;
             var card = Ui.Card(_detailContent, "Opt " + o.Id, Ui.RowBg, true);
-            var tile = (RectTransform)card.rectTransform.parent;
+            var tile = card.rectTransform.parent;
             int wrapLines = string.IsNullOrEmpty(o.Info) ? 0 : (o.Info.Length + 84) / 85;
             wrapLines += locked ? 1 : 0;
             Ui.Size(tile.gameObject, -1, Mathf.Max(96f, 72f + 27f * wrapLines), -1, -1);
@@ -434,7 +434,6 @@ namespace ModManager
             }
             else if (o.Kind == OptKind.Toggle)
             {
-                System.Action<bool> _;
                 var t = Ui.Checkbox(controlRow, (locked ? Options.Effective(o) : Options.Own(o)) == "true",
                     delegate (bool on) { Options.SetOwn(o, on ? "true" : "false"); }, out _, 54f);
                 t.interactable = !locked;
@@ -445,8 +444,8 @@ namespace ModManager
                 System.Func<string> cur = delegate { return locked ? Options.Effective(o) : Options.Own(o); };
                 pill = Ui.Pill(controlRow, cur(), PillBg, Ui.Dark, 320f, 62f, delegate
                 {
-                    int cur2 = System.Array.IndexOf(o.Choices, Options.Own(o));
-                    Options.SetOwn(o, o.Choices[(cur2 + 1) % o.Choices.Length]);
+                    int i = System.Array.IndexOf(o.Choices, Options.Own(o));
+                    Options.SetOwn(o, o.Choices[(i + 1) % o.Choices.Length]);
                     pill.GetComponentInChildren<TMPro.TMP_Text>().text = cur();
                 }, 28f);
                 pill.interactable = !locked;

@@ -132,7 +132,7 @@ namespace AGDKit
     /// </summary>
     public static class Reflect
     {
-        private const System.Reflection.BindingFlags F =
+        private const System.Reflection.BindingFlags AnyMember =
             System.Reflection.BindingFlags.Instance
           | System.Reflection.BindingFlags.Static
           | System.Reflection.BindingFlags.Public
@@ -147,7 +147,7 @@ namespace AGDKit
             if (FieldCache.TryGetValue(key, out var cached)) return cached;
             System.Reflection.FieldInfo f = null;
             for (var t = type; t != null && f == null; t = t.BaseType)
-                f = t.GetField(name, F | System.Reflection.BindingFlags.DeclaredOnly);
+                f = t.GetField(name, AnyMember | System.Reflection.BindingFlags.DeclaredOnly);
             FieldCache[key] = f;   // null cached too
             return f;
         }
@@ -177,7 +177,7 @@ namespace AGDKit
         {
             for (var t = o.GetType(); t != null; t = t.BaseType)
             {
-                var m = t.GetMethods(F | System.Reflection.BindingFlags.DeclaredOnly).FirstOrDefault(x => x.Name == method && x.GetParameters().Length == args.Length);
+                var m = t.GetMethods(AnyMember | System.Reflection.BindingFlags.DeclaredOnly).FirstOrDefault(x => x.Name == method && x.GetParameters().Length == args.Length);
                 if (m != null) return m.Invoke(o, args);
             }
             throw new MissingMethodException(o.GetType().Name, method);

@@ -247,7 +247,7 @@ namespace AGDKit
         /// <summary>The extent of all meshes under a root, in the root's own coordinates.</summary>
         public static Bounds LocalBounds(GameObject root)
         {
-            bool first = false;
+            bool hasPoint = false;
             Bounds result = default;
             var w2l = root.transform.worldToLocalMatrix;
             foreach (var mf in root.GetComponentsInChildren<MeshFilter>(true))
@@ -260,10 +260,10 @@ namespace AGDKit
                 {
                     var c = b.center + Vector3.Scale(b.extents, new Vector3((i & 1) == 0 ? -1 : 1, (i & 2) == 0 ? -1 : 1, (i & 4) == 0 ? -1 : 1));
                     var p = l2l.MultiplyPoint3x4(c);
-                    if (!first)
+                    if (!hasPoint)
                     {
                         result = new Bounds(p, Vector3.zero);
-                        first = true;
+                        hasPoint = true;
                     }
                     else
                         result.Encapsulate(p);

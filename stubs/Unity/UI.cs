@@ -82,9 +82,9 @@ namespace UnityEngine.EventSystems
 
     public class BaseEventData
     {
-        public BaseEventData(EventSystem eventSystem) { currentInputModule = eventSystem; }
-        internal EventSystem currentInputModule;
-        public GameObject selectedObject => currentInputModule?.currentSelectedGameObject;
+        public BaseEventData(EventSystem eventSystem) { this.eventSystem = eventSystem; }
+        internal EventSystem eventSystem;
+        public GameObject selectedObject => eventSystem?.currentSelectedGameObject;
         public bool used { get; private set; }
         public void Use() => used = true;
     }

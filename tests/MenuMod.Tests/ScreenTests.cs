@@ -145,7 +145,7 @@ namespace MenuMod.Tests
             Open();
             Press(Row("Mod base-game").Find("Face").gameObject);
             Click("PERK RARITY");
-            Assert.True(Mods.PreviewDrag("Extra Health", 0));          // the drag handlers, from the card to the Common lane
+            Assert.True(Mods.PerformDrag("Extra Health", 0));          // the drag handlers, from the card to the Common lane
             Assert.Contains("COMMON   <size=75%><color=#756F75>40% of deals  -  1 card", Shown(Row("Lane Common")));
             Press(Row("Card Extra Health").Find("Face").gameObject);   // pick the card, then the lane
             Press(Row("Lane Epic").Find("Face").gameObject);

@@ -107,13 +107,13 @@ internal class TierEditor
     // the edge of a sorted chip, neutral for one in the holding tank -- so the player can
     // see what a perk is worth by reading which belt it lies in. Picking it is the one
     // exception: it turns amber.
-    var promoted = e.Key == _picked;
-    var edge = promoted ? Hot : (lane.Tier < 0 ? Ui.RowEdge : PerkTiers.Colors[lane.Tier]);
+    var picked = e.Key == _picked;
+    var edge = picked ? Hot : (lane.Tier < 0 ? Ui.RowEdge : PerkTiers.Colors[lane.Tier]);
 
     // The border is just the background drawn behind a slightly smaller face.
     var border = Ui.Img(root, "Edge", edge, Ui.Round);
     Ui.Stretch(border.rectTransform, 0f, 0f, 0f, 0f);
-    var face = Ui.Img(root, "Face", promoted ? Blend(Ui.RowBg, Hot, 0.22f) : Ui.RowBg, Ui.Round, true);
+    var face = Ui.Img(root, "Face", picked ? Blend(Ui.RowBg, Hot, 0.22f) : Ui.RowBg, Ui.Round, true);
     Ui.Stretch(face.rectTransform, 3f, 3f, 3f, 3f);
 
     var row = Ui.HGroup(face.gameObject, spacing: 10f, pad: new RectOffset(10, 10, 4, 4),
@@ -176,7 +176,7 @@ internal class TierEditor
   /// Movement-test hook: perform the same drag a player would, onto lane `tier`, and
   /// report whether it ran. Goes through ChipDrag.OnBeginDrag/OnDrag/OnEndDrag with real
   /// PointerEventData cast at the target lane's centre -- the exact code path, not a stand-in.
-  public bool PreviewDrag(string key, int tier)
+  public bool PerformDrag(string key, int tier)
   {
     ChipDrag chip = null;
     foreach (var c in _lanes[0].Root.parent.GetComponentsInChildren<ChipDrag>())
@@ -264,10 +264,10 @@ internal class TierEditor
     if (overflow <= 1f) return;
 
     var dir = 0f;
-    var band = vp.rect.yMax - local.y;           // distance below the top edge
-    var below = local.y - vp.rect.yMin;          // distance above the bottom edge
-    if (band < EdgeBand) dir = Mathf.Clamp01((EdgeBand - band) / EdgeBand);
-    else if (below < EdgeBand) dir = -Mathf.Clamp01((EdgeBand - below) / EdgeBand);
+    var fromTop = vp.rect.yMax - local.y;        // distance below the top edge
+    var fromBottom = local.y - vp.rect.yMin;     // distance above the bottom edge
+    if (fromTop < EdgeBand) dir = Mathf.Clamp01((EdgeBand - fromTop) / EdgeBand);
+    else if (fromBottom < EdgeBand) dir = -Mathf.Clamp01((EdgeBand - fromBottom) / EdgeBand);
     if (dir == 0f) return;
 
     _scroll.verticalNormalizedPosition =
