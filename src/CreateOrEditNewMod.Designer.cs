@@ -302,7 +302,7 @@ namespace ModManager
 
         #region Preview image selection
 
-        private void kryptonButton1_Click(object sender, EventArgs e)
+        private void SelectImage_Click(object sender, EventArgs e)
         {
             string filePath = string.Empty;
 
@@ -326,7 +326,7 @@ namespace ModManager
 
         #endregion
 
-        private void kryptonCheckBox8_CheckedChanged(object sender, EventArgs e)
+        private void craftingCB_CheckedChanged(object sender, EventArgs e)
         {
 
         }
@@ -336,7 +336,7 @@ namespace ModManager
 
         }
 
-        private void tableLayoutPanel1_Paint(object sender, PaintEventArgs e)
+        private void mainLayoutPanel_Paint(object sender, PaintEventArgs e)
         {
 
         }
@@ -488,7 +488,7 @@ namespace ModManager
             SelectImage.Size = new Size(327, 31);
             SelectImage.TabIndex = 0;
             SelectImage.Values.Text = "Select Preview Image";
-            SelectImage.Click += new EventHandler(kryptonButton1_Click);
+            SelectImage.Click += new EventHandler(SelectImage_Click);
             // 
             // label3
             // 
@@ -541,7 +541,7 @@ namespace ModManager
             craftingCB.Size = new Size(67, 20);
             craftingCB.TabIndex = 8;
             craftingCB.Values.Text = "Crafting";
-            craftingCB.CheckedChanged += new EventHandler(kryptonCheckBox8_CheckedChanged);
+            craftingCB.CheckedChanged += new EventHandler(craftingCB_CheckedChanged);
             // 
             // brushesCB
             // 
@@ -657,7 +657,7 @@ namespace ModManager
             mainLayoutPanel.RowStyles.Add(new RowStyle(SizeType.Percent, 100F));
             mainLayoutPanel.Size = new Size(990, 501);
             mainLayoutPanel.TabIndex = 0;
-            mainLayoutPanel.Paint += new PaintEventHandler(tableLayoutPanel1_Paint);
+            mainLayoutPanel.Paint += new PaintEventHandler(mainLayoutPanel_Paint);
             // 
             // DescriptionLayoutTab
             // 

@@ -60,7 +60,7 @@ namespace ModManager
 			this.ModGridView.SelectionMode = System.Windows.Forms.DataGridViewSelectionMode.FullRowSelect;
 			this.ModGridView.Size = new System.Drawing.Size(883, 573);
 			this.ModGridView.TabIndex = 0;
-			this.ModGridView.CellContentClick += new System.Windows.Forms.DataGridViewCellEventHandler(this.kryptonDataGridView1_CellContentClick);
+			this.ModGridView.CellContentClick += new System.Windows.Forms.DataGridViewCellEventHandler(this.ModGridView_CellContentClick);
 			// 
 			// Status
 			// 

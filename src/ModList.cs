@@ -25,18 +25,18 @@ namespace ModManager
 			InitializeComponent();
 		}
 
-		private void kryptonDataGridView1_CellContentClick(object sender, DataGridViewCellEventArgs e)
+		private void ModGridView_CellContentClick(object sender, DataGridViewCellEventArgs e)
 		{
 		}
 
 		private void ModList_Load(object sender, EventArgs e)
 		{
 			ModGridView.ContextMenuStrip = contextMenuStrip1;
-			ModGridView.MouseClick += new MouseEventHandler(this.dataGridView1_MouseClick);
+			ModGridView.MouseClick += new MouseEventHandler(this.ModGridView_MouseClick);
 			LoadSteamModList();
 		}
 
-		private void dataGridView1_MouseClick(object sender, MouseEventArgs e)
+		private void ModGridView_MouseClick(object sender, MouseEventArgs e)
 		{
 			if (e.Button == MouseButtons.Right)
 			{
@@ -176,8 +176,7 @@ namespace ModManager
 			}
 			if (Program.IsSteamRunning)
 			{
-				Query allMods = Query.All;
-				var query = allMods.WhereUserSubscribed();
+				var query = Query.All.WhereUserSubscribed();
 				int tries = 1;
 				bool done = false;
 				int resultFoundSoFar = 0;

@@ -57,7 +57,7 @@ namespace ModManager
             this.Margin = new System.Windows.Forms.Padding(4, 3, 4, 3);
             this.Name = "UploadingWindow";
             this.Size = new System.Drawing.Size(545, 546);
-            this.Load += new System.EventHandler(this.UserControl2_Load);
+            this.Load += new System.EventHandler(this.UploadingWindow_Load);
             this.ResumeLayout(false);
             this.PerformLayout();
         }

@@ -23,7 +23,7 @@ namespace ModManager
             InitializeComponent();
         }
 
-        private void UserControl2_Load(object sender, EventArgs e)
+        private void UploadingWindow_Load(object sender, EventArgs e)
         {
 
         }
@@ -43,8 +43,7 @@ namespace ModManager
             && !String.IsNullOrEmpty(contentFolder)
             && Directory.Exists(contentFolder))
             {
-                var root = Path.GetTempPath();
-                tempDirectory = root + "TempUploading\\" ;
+                tempDirectory = Path.GetTempPath() + "TempUploading\\" ;
                 if (Directory.Exists(tempDirectory))
                 {
                     Directory.Delete(tempDirectory, true);
@@ -168,9 +167,7 @@ namespace ModManager
 
             foreach (var tag in stags.Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries))
             {
-                string stag = tag.Trim() ;
-
-                buildModItem.WithTag(stag);
+                buildModItem.WithTag(tag.Trim());
 
             }
            
@@ -246,7 +243,7 @@ namespace ModManager
             {
                 statusStrip1.Items.Clear();
 
-                float usedPercent = (float)Math.Round((float)SteamRemoteStorage.QuotaUsedBytes / (float)SteamRemoteStorage.QuotaBytes * 100f, 0, MidpointRounding.AwayFromZero);
+                float usedPercent = (float)Math.Round((float)SteamRemoteStorage.QuotaUsedBytes / SteamRemoteStorage.QuotaBytes * 100f, 0, MidpointRounding.AwayFromZero);
                 float availablePercent = (float)Math.Round(100f - usedPercent, 0, MidpointRounding.AwayFromZero);
                 statusStrip1.Items.Add(new ToolStripLabel(String.Format("Bytes: {0} | Used: {1} ({2}%) | Available: {3} ({4}%)", SteamRemoteStorage.QuotaBytes, SteamRemoteStorage.QuotaUsedBytes, usedPercent, SteamRemoteStorage.QuotaRemainingBytes, availablePercent)));
             }

@@ -92,7 +92,7 @@ namespace ModManager
 			this.selectFolderButton.TabIndex = 0;
 			this.selectFolderButton.Text = "...";
 			this.selectFolderButton.UseVisualStyleBackColor = true;
-			this.selectFolderButton.Click += new System.EventHandler(this.button1_Click);
+			this.selectFolderButton.Click += new System.EventHandler(this.selectFolderButton_Click);
 			// 
 			// clearFolderButton
 			// 

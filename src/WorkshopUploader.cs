@@ -229,15 +229,13 @@ namespace ModManager
 						case ModContentType.Face:
 							finalPath = EnsureFolderExists("faces") + "\\" + fileNameNoExtension;
 							if (!Directory.Exists(finalPath)) { Directory.CreateDirectory(finalPath); }
-							var finalpath = finalPath + fileName;
-							File.Copy(originalPath, finalpath);
+							File.Copy(originalPath, finalPath + fileName);
 							RefreshTreeView();
 							continue;
 						case ModContentType.Skin:
 							finalPath = EnsureFolderExists("skins") + "\\" + fileNameNoExtension;
 							if (!Directory.Exists(finalPath)) { Directory.CreateDirectory(finalPath); }
-							var finalpathskin = finalPath + fileName;
-							CreateNewSkinFromFile(finalPath, fileNameNoExtension, finalpathskin, originalPath);
+							CreateNewSkinFromFile(finalPath, fileNameNoExtension, finalPath + fileName, originalPath);
 							RefreshTreeView();
 							continue;
 					}
@@ -323,7 +321,7 @@ namespace ModManager
 
 		}
 
-		private void button1_Click(object sender, EventArgs e)
+		private void selectFolderButton_Click(object sender, EventArgs e)
 		{
 			this.ResultButtonClicked();
 		}
