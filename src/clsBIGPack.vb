@@ -67,9 +67,8 @@ Friend Class clsBIGPack
 
         Dim FilePosition As Integer
         Dim FileLength As Integer
-        Dim np As Integer = 0
 
-        For r As Integer = np To FileCount - 1
+        For r As Integer = 0 To FileCount - 1
             FilePosition = getIntegerTurned(f, -1)
             FileLength = getIntegerTurned(f, -1)
             Dim EntryName As String = getString(f, -1, -1).Trim
@@ -166,7 +165,7 @@ Friend Class clsBIGPack
     ''' It is about 50% faster than the VFS function but it doesn't load the file names into the VFS!</br></remarks>
     Public Function UnpackBIG(ByVal Filename As String, Optional ByVal Overwrite As Boolean = True, Optional ByVal TargetFolder As String = "") As Boolean
         If Not System.IO.File.Exists(Filename) Then Return False
-        Dim BigName As String = getFilename(Filename, False)
+        Dim EntryPath As String
         If TargetFolder = "" Then TargetFolder = getPathname(Filename, False)
 
         Dim f As Integer
@@ -187,19 +186,19 @@ Friend Class clsBIGPack
             FileLength = getIntegerTurned(f, -1)
 
             nf = getString(f, -1, -1).Trim
-            BigName = System.IO.Path.Combine(TargetFolder, nf)
+            EntryPath = System.IO.Path.Combine(TargetFolder, nf)
             ' An entry whose combined path resolves outside TargetFolder, such as one with ".."
             ' segments or a rooted name, is skipped rather than written.
-            If Not IsInsideFolder(TargetFolder, BigName) Then Continue For
+            If Not IsInsideFolder(TargetFolder, EntryPath) Then Continue For
             If RaiseEvents Then RaiseEvent ProcessingFile(nf)
 
             ' With Overwrite False, existing files are left untouched.
-            If Overwrite And System.IO.File.Exists(BigName) Then System.IO.File.Delete(BigName)
-            If Not System.IO.File.Exists(BigName) Then
+            If Overwrite And System.IO.File.Exists(EntryPath) Then System.IO.File.Delete(EntryPath)
+            If Not System.IO.File.Exists(EntryPath) Then
                 ' getBytes jumps to the entry's data. Restoring ActFileAccessOffset lets the next
                 ' index read continue right after this entry's name.
                 pos = ActFileAccessOffset
-                Bytes2File(getBytes(f, FileLength, FilePosition), BigName)
+                Bytes2File(getBytes(f, FileLength, FilePosition), EntryPath)
                 ActFileAccessOffset = pos
             End If
         Next

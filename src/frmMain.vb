@@ -157,8 +157,7 @@ DisableGUI:
         Next
 
         If Me.B4ME.ModPath = "" Then Exit Sub
-        Dim ModArray() As String = Directory.GetDirectories(B4ME.ModPath)
-        For Each Dir In ModArray
+        For Each Dir In Directory.GetDirectories(B4ME.ModPath)
             theMod = New clsB4meMod(Me, Dir)
             If theMod.Loaded Then
                 ' IDName is the collection key, so a second mod with the same IDName makes Add
@@ -339,8 +338,7 @@ DisableGUI:
     Private Sub butStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butStart.Click
         If CreateModBIG() Then
             Me.WindowState = FormWindowState.Minimized
-            ' The argument must name the same file as ModBigName.
-            B4ME.Launch(True, False, "-mod 1ModManager.big")
+            B4ME.Launch(True, False, "-mod " & ModBigName)
             Me.WindowState = FormWindowState.Normal
         End If
     End Sub
