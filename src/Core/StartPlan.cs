@@ -61,7 +61,7 @@ public abstract record StartPlan
 
 /// <summary>
 /// Everything a launch begins with: the chosen plan, what the game loaded last time, what the player
-/// last said, whether the round crashed, and the next first frame. Built by <see cref="StartPlanner.Read"/>.
+/// last said, whether the round crashed, and the next first frame. Built by <see cref="CulpritSearch.AtLoad"/>.
 /// </summary>
 public sealed record StartRead(
     StartPlan Plan,
