@@ -23,9 +23,9 @@ public static class ClaimClashes
         ClaimSet claims,
         IEnumerable<PatchedMethod> patched)
     {
-        // In each entry, Reads is the mod whose report receives the clash and Mine is the other
+        // In each entry, Guid is the mod whose report receives the clash and Other is the other
         // mod it overlaps.
-        var found = new List<(string Reads, string Mine, ClaimClash Clash)>();
+        var found = new List<(string Guid, string Other, ClaimClash Clash)>();
 
         // Runtime patches are keyed by method name cut before any parameter list, and each key
         // maps to the distinct ids of the mods that own them. The hook and byte checks below look
@@ -204,7 +204,7 @@ public static class ClaimClashes
 
     private static void FindListClashes(
         ClaimSet claims,
-        List<(string Reads, string Mine, ClaimClash Clash)> found)
+        List<(string Guid, string Other, ClaimClash Clash)> found)
     {
         // Field writes are indexed by the same key as list additions, so each addition can find
         // the writes that meet it.
@@ -238,7 +238,7 @@ public static class ClaimClashes
     }
 
     private static void Both(
-        List<(string Reads, string Mine, ClaimClash Clash)> found,
+        List<(string Guid, string Other, ClaimClash Clash)> found,
         string a,
         string b,
         ClaimClash clash)
@@ -278,10 +278,10 @@ public static class ClaimClashes
     /// input order.
     /// </summary>
     private static IReadOnlyDictionary<string, IReadOnlyList<ClaimOverlap>> Grouped(
-        IReadOnlyList<(string Reads, string Mine, ClaimClash Clash)> found) =>
-        found.GroupBy(entry => entry.Reads, StringComparer.Ordinal)
+        IReadOnlyList<(string Guid, string Other, ClaimClash Clash)> found) =>
+        found.GroupBy(entry => entry.Guid, StringComparer.Ordinal)
             .ToDictionary(mod => mod.Key, mod => (IReadOnlyList<ClaimOverlap>)mod
-                .GroupBy(entry => entry.Mine, StringComparer.Ordinal)
+                .GroupBy(entry => entry.Other, StringComparer.Ordinal)
                 .Select(other => new ClaimOverlap(
                     other.Key,
                     other.Max(entry => entry.Clash.Risk),

@@ -20,7 +20,7 @@ public sealed record CodeSpan(uint Function, uint Start, uint End, CodeSource So
     /// A hook at the start of a function, covering the bytes a hook overwrites.
     /// </summary>
     public static CodeSpan Hook(uint function, CodeSource source) =>
-        new(function, function, function + 14, source);
+        new(function, function, function + ClaimClashes.HookBytes, source);
 
     /// <summary>
     /// A claim's change in each function it names: its hooks at the function's

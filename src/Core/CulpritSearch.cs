@@ -106,15 +106,15 @@ public static class CulpritSearch
         }
 
         // The suspects this round left on, in the order the round sorted them.
-        var excluded = round.Suspects.Where(guid => !round.Off.Contains(guid)).ToList();
+        var leftOn = round.Suspects.Where(guid => !round.Off.Contains(guid)).ToList();
 
         // A crash puts the culprit among the plugins left on, so those become the suspects while
         // Kept and KeptWorks carry over. A start without one clears the plugins left on into Kept,
         // narrows the suspects to what was off, and sets KeptWorks. Example: suspects A,B,C,D with
         // A,B off. A crash gives suspects C,D. No crash gives kept C,D and suspects A,B.
         return hasCrashed
-            ? Next(round, round.Kept, excluded, round.KeptWorks)
-            : Next(round, [.. round.Kept, .. excluded], round.Off, true);
+            ? Next(round, round.Kept, leftOn, round.KeptWorks)
+            : Next(round, [.. round.Kept, .. leftOn], round.Off, true);
     }
 
     /// <summary>
@@ -155,8 +155,7 @@ public static class CulpritSearch
             return Found(suspects, last);
         }
 
-        var next = RoundOf(last, kept, suspects, off.Count > 0 ? off : suspects, keptWorks);
-        return next;
+        return RoundOf(last, kept, suspects, off.Count > 0 ? off : suspects, keptWorks);
     }
 
     /// <summary>
@@ -172,13 +171,13 @@ public static class CulpritSearch
     {
         // The with expression copies every other member of the last round, such as its nodes and
         // original list, so only these fields change from round to round.
-        var round = last with
+        return last with
         {
             Round = last.Round + 1,
-            Kept = kept, Suspects = suspects, Off = off, KeptWorks = keptWorks
+            Kept = kept, Suspects = suspects, Off = off, KeptWorks = keptWorks,
+            // Every new round starts unarmed, whatever the last round's armed state was.
+            IsArmed = false
         };
-        // Every new round starts unarmed, whatever the last round's armed state was.
-        return round with { IsArmed = false };
     }
 
     /// <summary>
@@ -209,15 +208,15 @@ public static class CulpritSearch
               .ThenBy(candidate => candidate.Guid, StringComparer.Ordinal)
               .Select(candidate => candidate.Group)
         ];
-        var cell = new HashSet<string>(StringComparer.Ordinal);
+        var off = new HashSet<string>(StringComparer.Ordinal);
         foreach (var candidate in choices)
         {
-            if (cell.Count >= half)
+            if (off.Count >= half)
             {
                 break;
             }
 
-            var union = cell.Union(candidate).ToHashSet(StringComparer.Ordinal);
+            var union = off.Union(candidate).ToHashSet(StringComparer.Ordinal);
             if (union.Count == suspects.Count)
             {
                 continue; // Every suspect off would decide nothing; try the next group.
@@ -226,14 +225,14 @@ public static class CulpritSearch
             // The first group is taken at any size as long as it leaves a suspect on. Later groups
             // are taken only while the union stays within half. Example: A,B,C,D as single groups
             // give half 2. A is taken, then B, and the loop stops.
-            if (cell.Count == 0 || union.Count <= half)
+            if (off.Count == 0 || union.Count <= half)
             {
-                cell = union;
+                off = union;
             }
         }
 
         // The result follows the suspects' order, not the order the groups were chosen.
-        return suspects.Where(cell.Contains).ToList();
+        return suspects.Where(off.Contains).ToList();
     }
 
     /// <summary>
@@ -302,9 +301,9 @@ public static class CulpritSearch
         {
             // Case order matters: each answered case must come before the general case with the
             // same armed state. This is the only case that reports IsPlanChanged.
-            case StartPlan.Search { IsArmed: true } firstRound when answered == firstRound.Token:
+            case StartPlan.Search { IsArmed: true } round when answered == round.Token:
             {
-                var next = After(firstRound, hasCrashed: true);
+                var next = After(round, hasCrashed: true);
                 // Found and NotFound carry no token, so the first frame then does nothing instead
                 // of arming.
                 var token = next is StartPlan.Search n ? n.Token : null;

@@ -115,8 +115,8 @@ public sealed record GameFitCache(string Stamp, IReadOnlyDictionary<string, Game
                     if (!NexusApi.IsSha256(item.Name)) continue;
                     // An entry that lacks either count is dropped, so that DLL is checked again.
                     if (Json.IntOf(item.Value, "checked") is not { } checkCount || Json.IntOf(item.Value, "missingCount") is not { } missingCount) continue;
-                    var missing = Texts(item.Value, "missing").Take(50).ToList();
-                    var writes = Texts(item.Value, "writes").Take(2000).ToList();
+                    var missing = Texts(item.Value, "missing").Take(GameFit.MaxNames).ToList();
+                    var writes = Texts(item.Value, "writes").Take(GameFit.MaxWrites).ToList();
                     var changesCode = item.Value.TryGetProperty("changesCode", out var raised) && raised.ValueKind == JsonValueKind.True;
                     // Missing keeps at most 50 ids, while MissingCount keeps the larger total.
                     // With missingCount 80 and 50 ids the count stays 80, and with missingCount 2

@@ -45,7 +45,7 @@ public static class GameVersionLists
     public static GameVersionListRead Parse(string text)
     {
         var entries = new List<(ReleaseVersion Mod, IReadOnlyList<string> GameVersions)>();
-        var refuted = new List<string>();
+        var ignored = new List<string>();
         // Dropping carriage returns lets files with Windows line endings split on newlines alone.
         var lines = text.Replace("\r", "").Split('\n');
         for (var i = 0; i < lines.Length; i++)
@@ -57,16 +57,16 @@ public static class GameVersionLists
             // one.
             if (entries.Count == MaxEntries)
             {
-                refuted.Add("more than " + MaxEntries + " mod versions are listed; the rest are passed over");
+                ignored.Add("more than " + MaxEntries + " mod versions are listed; the rest are passed over");
                 break;
             }
             // Reported line numbers are 1-based and count blank and comment lines, so they match
             // the file as written.
             if (Entry(line) is { } entry) entries.Add(entry);
-            else refuted.Add("line " + (i + 1) + " \"" + line + "\" must be a mod version, \"=\", then up to " +
+            else ignored.Add("line " + (i + 1) + " \"" + line + "\" must be a mod version, \"=\", then up to " +
                              MaxGameVersionsPerEntry + " game versions separated by commas, such as 0.4.0 = 1.1.18902, 1.1.19131");
         }
-        return new GameVersionListRead(new GameVersionList(entries), refuted);
+        return new GameVersionListRead(new GameVersionList(entries), ignored);
     }
 
     /// <summary>

@@ -78,7 +78,7 @@ public static class HealthCheck
                     relation.Kind == RelationKind.Needs
                     && relation.Guid == toolkitGuid
                     && relation.Status == RelationStatus.WrongVersion)
-                .Select(relation => (HealthFinding)new HealthFinding.OldToolkit(
+                .Select(relation => new HealthFinding.OldToolkit(
                     mod.DisplayName,
                     relation.Range ?? "",
                     installed)))
@@ -141,13 +141,13 @@ public static class HealthCheck
         IReadOnlyList<HealthFinding.SameDll> sameDll) =>
         dlls.SelectMany(dll => dll.Guids.Distinct().Select(guid => (guid, dll.Path)))
             .GroupBy(pair => pair.guid, StringComparer.Ordinal)
-            .Select(group => (group.Key, (IReadOnlyList<string>)Sorted(group.Select(pair => pair.Path))))
+            .Select(group => (group.Key, Sorted(group.Select(pair => pair.Path))))
             .Where(group =>
                 group.Item2.Count > 1
                 // Copies of one dll answer to a GUID only together.
                 && !sameDll.Any(copies => group.Item2.All(file => copies.Files.Contains(file, StringComparer.OrdinalIgnoreCase))))
             .OrderBy(group => group.Key, StringComparer.Ordinal)
-            .Select(group => (HealthFinding)new HealthFinding.SameGuid(group.Key, group.Item2));
+            .Select(group => new HealthFinding.SameGuid(group.Key, group.Item2));
 
     /// <summary>
     /// A mod folder inside another mod's folder. Only outermost
@@ -167,7 +167,7 @@ public static class HealthCheck
             if (named && !insideReported)
                 reported.Add(folder);
         }
-        return reported.Select(folder => (HealthFinding)new HealthFinding.NestedFolder(folder));
+        return reported.Select(folder => new HealthFinding.NestedFolder(folder));
     }
 
     /// <summary>Settings files belonging to nothing that is here anymore.</summary>

@@ -36,13 +36,13 @@ public static class LatestReleaseFinder
             HttpAnswer.Answered redirect;
             switch (answer)
             {
-                case HttpAnswer.Unreachable missing: return new LatestRelease.Failed(missing.Reason);
+                case HttpAnswer.Unreachable unreachable: return new LatestRelease.Failed(unreachable.Reason);
                 // Only 301, 302, 303, 307 and 308 count as a redirect; every other status,
                 // including 200 and 304, falls to the two cases below, because the latest address
                 // is expected to redirect every time.
                 case HttpAnswer.Answered { Status: >= 301 and <= 303 or 307 or 308 } moved: redirect = moved; break;
                 case HttpAnswer.Answered { Status: 404 }: return new LatestRelease.Failed($"GitHub has no repository {repository}");
-                case HttpAnswer.Answered found: return new LatestRelease.Failed($"GitHub answered {found.Status}");
+                case HttpAnswer.Answered answered: return new LatestRelease.Failed($"GitHub answered {answered.Status}");
                 default: throw new InvalidOperationException("unknown HTTP answer");
             }
             // The Location is read against the address just requested, so a relative Location

@@ -315,12 +315,12 @@ public static class ModReport
 
         // Off is the only state treated as disabled now; a mod that failed to load still counts as
         // switched on.
-        var inFile = mod.State is not ModState.Off;
+        var isOnNow = mod.State is not ModState.Off;
         // Uninstalling overrides everything else. Otherwise a note appears only when the next
         // start differs from now; an Off mod with IsOnNextStart true gets ", on from the next
         // start".
         var change = mod.Switch is ModSwitch.Uninstalled ? ", uninstalled from the next start"
-            : mod.IsOnNextStart == inFile ? ""
+            : mod.IsOnNextStart == isOnNow ? ""
             : mod.IsOnNextStart ? ", on from the next start" : ", off from the next start";
 
         return OneLine(mod.DisplayName) + " " + mod.Version + " (" + mod.Guid + ", " + mod.FileName + "): " + loaded + change;

@@ -219,13 +219,13 @@ public static class PageScript
         json.Append(",\"state\":").Append(Str(StateName(mod.State)));
         json.Append(",\"author\":").Append(mod.Info.Author == null ? "null" : Str(mod.Info.Author));
         // The description object appears only when one exists; otherwise about is null.
-        json.Append(",\"about\":").Append(mod.Info.Description is { } dd
-            ? "{\"en\":" + Str(dd.English) + ",\"zh\":" + Str(dd.Chinese) + "}"
+        json.Append(",\"about\":").Append(mod.Info.Description is { } description
+            ? "{\"en\":" + Str(description.English) + ",\"zh\":" + Str(description.Chinese) + "}"
             : "null");
         // Only each link's kind is sent, as the name PageCommand.LinkName returns for it.
         json.Append(",\"links\":").Append(List(mod.Info.Links,
             link => Str(PageCommand.LinkName(link.Kind))));
-        json.Append(",\"category\":").Append(mod.Info.Category is { } cc ? Str(cc.ToString()) : "null");
+        json.Append(",\"category\":").Append(mod.Info.Category is { } category ? Str(category.ToString()) : "null");
         json.Append(",\"library\":").Append(Bool(mod.Info.IsLibrary));
         json.Append(",\"builtFor\":").Append(List(mod.Info.GameVersions, Str));
         json.Append(",\"listedFor\":").Append(List(mod.ListedGameVersions, Str));
@@ -331,7 +331,7 @@ public static class PageScript
                                ",\"byClaims\":" + Int(done.Reading.ByClaims) +
                                ",\"reported\":" + Int(done.Reading.Reported) +
                                ",\"unreportedCount\":" + Int(done.Reading.Unreported.Count) +
-                               ",\"unreported\":" + List(done.Reading.Unreported.Take(20),
+                               ",\"unreported\":" + List(done.Reading.Unreported.Take(CodeCheck.Shown),
                                                          UnreportedCodeJson) +
                                ",\"changers\":" + List(done.Changers, Str) + "}",
         _ => "{\"state\":\"checking\"}",
@@ -380,7 +380,7 @@ public static class PageScript
     private static string HealthJson(HealthFinding finding) => finding switch
     {
         HealthFinding.OtherBepInEx bepinex => "{\"kind\":\"bepinex\",\"found\":" + Str(bepinex.Found) +
-                                              ",\"tested\":" + Str("6.0.0-be.788") + "}",
+                                              ",\"tested\":" + Str(HealthCheck.TestedBepInEx) + "}",
         HealthFinding.OldToolkit old => "{\"kind\":\"toolkit\",\"mod\":" + Str(old.Mod) +
                                         ",\"range\":" + Str(old.Range) + ",\"installed\":" +
                                         Str(old.Installed) + "}",
@@ -525,14 +525,14 @@ public static class PageScript
         if (setting.Kind is SettingKind.Choice previewed &&
             previewed.Options.Any(setting.ChoicePreview.ContainsKey))
             json.Append(",\"optionsPreview\":").Append(List(previewed.Options,
-                option => setting.ChoicePreview.TryGetValue(option, out var hex) ? Str(hex) : "null"));
+                option => setting.ChoicePreview.TryGetValue(option, out var preview) ? Str(preview) : "null"));
         // Item-based kinds also carry the makes, returnsOf and answer fields written by
         // AppendItemField.
         if (setting.Kind is SettingKind.ItemList or SettingKind.ItemCounts or SettingKind.EntryList)
             AppendItemField(json, setting);
         // Entry lists with a fixed choice set get translations aligned with choices, built the
         // same way as optionsZh.
-        if (setting.Kind is SettingKind.EntryList both && both.Choices is { } choices)
+        if (setting.Kind is SettingKind.EntryList entryList && entryList.Choices is { } choices)
             json.Append(",\"choicesZh\":").Append(List(choices, option =>
                 setting.ChoiceZh.TryGetValue(option, out var zh) ? Str(zh) : "null"));
         // The catalog id lets the page match this setting to the entries later sent by Entries
@@ -624,8 +624,8 @@ public static class PageScript
                     .Append(",\"auto\":").Append(Bool(entries.AutoWhenBlank))
                     .Append(",\"choices\":").Append(entries.Choices is { } names
                         ? List(names, Str) : "null")
-                    .Append(",\"min\":").Append(entries.HasNumber && entries.Min is { } m ? Num(m) : "null")
-                    .Append(",\"max\":").Append(entries.HasNumber && entries.Max is { } x ? Num(x) : "null");
+                    .Append(",\"min\":").Append(entries.HasNumber && entries.Min is { } entryMin ? Num(entryMin) : "null")
+                    .Append(",\"max\":").Append(entries.HasNumber && entries.Max is { } entryMax ? Num(entryMax) : "null");
                 break;
             default:
                 throw new ArgumentOutOfRangeException(nameof(kind), kind, null);

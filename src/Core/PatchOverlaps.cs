@@ -63,7 +63,7 @@ public static class PatchOverlaps
 
         return all.ToDictionary(
             pair => pair.Key,
-            pair => (IReadOnlyList<PatchOverlap>)Overlaps(pair.Value),
+            pair => Overlaps(pair.Value),
             StringComparer.Ordinal);
     }
 

@@ -23,7 +23,7 @@ public static class ProfileShelf
     public static IReadOnlyList<Profile> Read(string text) => (text ?? "")
         .Split('\n')
         .Select(line => line.Trim())
-        .Where(line => line.StartsWith("SLMM1-", StringComparison.Ordinal))
+        .Where(line => line.StartsWith(ShareCode.Prefix, StringComparison.Ordinal))
         .Select(line => ShareCode.Read(line).Profile)
         .OfType<Profile>()
         .Take(MaxProfiles)
@@ -36,7 +36,7 @@ public static class ProfileShelf
         .Split('\n')
         .Select(line => line.Trim())
         .Where(line => line.Length > 0
-            && (!line.StartsWith("SLMM1-", StringComparison.Ordinal)
+            && (!line.StartsWith(ShareCode.Prefix, StringComparison.Ordinal)
                 || ShareCode.Read(line).Profile is null))
         .ToList();
 

@@ -172,15 +172,15 @@ namespace ModManager.Core
             // Item and Category need a whole-number setting, while the list controls need a string
             // setting. This uses the classified kind, not the raw type, so an int setting counts
             // only because Classify made it a whole Number.
-            var bySettings = control is SettingControl.Item or SettingControl.Category;
-            var knownAsList = kind is SettingKind.Number number && number.IsWhole;
+            var needsWholeNumber = control is SettingControl.Item or SettingControl.Category;
+            var isWholeNumber = kind is SettingKind.Number number && number.IsWhole;
             rules ??= ItemRules.None;
 
             // For example, ItemList on an int setting fails the string test. The original kind is
             // returned with a note, and no control is applied.
-            if (!(bySettings ? knownAsList : type == typeof(string)))
+            if (!(needsWholeNumber ? isWholeNumber : type == typeof(string)))
             {
-                return (kind, "the control " + control + " needs " + (bySettings ? "a whole-number setting" : "a string setting") + ", so it is not used");
+                return (kind, "the control " + control + " needs " + (needsWholeNumber ? "a whole-number setting" : "a string setting") + ", so it is not used");
             }
 
             // This runs only after the type check passes, so an unknown control throws only for a
@@ -198,7 +198,7 @@ namespace ModManager.Core
             // Records compare by value, so rules built with all nulls and false equal
             // ItemRules.None and raise no note. Other rules still leave Item and Category resolved
             // but unaffected.
-            if (bySettings && rules != ItemRules.None)
+            if (needsWholeNumber && rules != ItemRules.None)
             {
                 return (resolved, "MaxKinds, MaxCount and AutoWhenBlank are for ItemList and ItemCounts, so they are not used on " + control);
             }

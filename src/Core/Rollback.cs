@@ -54,7 +54,7 @@ public static class Rollback
     /// <summary>The version on disk: the installed release's tag once installed; otherwise the
     /// version a finished rollback went back to, or else the running version.</summary>
     public static string OnDisk(InstallState install, RollbackState rollback, string runningVersion)
-        => install is InstallState.Installed running ? running.Tag
+        => install is InstallState.Installed installed ? installed.Tag
             : rollback is RollbackState.Done rollbackDone ? rollbackDone.Version
             : runningVersion;
 

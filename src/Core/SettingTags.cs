@@ -274,7 +274,7 @@ public static class SettingTags
                 // slot.
                 entryRange ??= Range(tag, ignored);
             }
-            else if (tag.StartsWith("ModManager.", StringComparison.Ordinal) && tag != "ModManager.Live" && tag != "ModManager.Restart")
+            else if (tag.StartsWith("ModManager.", StringComparison.Ordinal) && tag != ApplyModes.LiveTag && tag != ApplyModes.RestartTag)
             {
                 // Known tags are tested first, so only unknown ModManager tags reach this point.
                 // ModManager.Live and ModManager.Restart pass here without a message. A tag such

@@ -88,7 +88,7 @@ public static class ShareCode
     /// <summary>逐行拆开方案代码里的各种记录；对不上记录数、或与硬上限不符，就整体拒绝。</summary>
     private static (Profile? profile, BilingualText? problem) Lines(string text)
     {
-        var name = (string?)null;
+        string? name = null;
         int? expected = null;
         var mods = new List<ProfileMod>();
         var settings = new List<ProfileSetting>();

@@ -55,13 +55,11 @@ public static class SwitchNotes
                 "下次启动时关闭。它的设置文件会保留。");
         }
         // The dependent mods are joined with ", ", so ["A", "B"] gives "A, B".
-        var NamesEN = string.Join(", ", alsoStops);
-        // The same names, joined the same way, fill the Chinese message.
-        var NamesZh = string.Join(", ", alsoStops);
+        var names = string.Join(", ", alsoStops);
         // Both messages name every mod in alsoStops, in the order they were given.
         return new BilingualText(
-            $"Off from the next start. Its settings file is kept. These need it and will not start either: {NamesEN}.",
-            $"下次启动时关闭。它的设置文件会保留。以下模组需要它，也不会启动：{NamesZh}。");
+            $"Off from the next start. Its settings file is kept. These need it and will not start either: {names}.",
+            $"下次启动时关闭。它的设置文件会保留。以下模组需要它，也不会启动：{names}。");
     }
 
     /// <summary>

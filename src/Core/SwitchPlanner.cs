@@ -70,8 +70,8 @@ public static class SwitchPlanner
         while (grew)
         {
             var more = plugins
-                .Where(plugin => stopped.All(stopped => stopped.Guid != plugin.Guid)
-                    && stopped.Any(stopped => Needs(plugin, stopped)))
+                .Where(plugin => stopped.All(stoppedPlugin => stoppedPlugin.Guid != plugin.Guid)
+                    && stopped.Any(stoppedPlugin => Needs(plugin, stoppedPlugin)))
                 .ToList();
 
             stopped.AddRange(more);

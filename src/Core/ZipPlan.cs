@@ -55,7 +55,7 @@ public static class ZipPlan
         // Of all files whose name matches the DLL's name, ignoring case, the one with the fewest
         // slashes wins. Given Mod/Foo.dll and Mod/old/Foo.dll, Mod/Foo.dll is chosen; on a tie the
         // stable ordering keeps zip order.
-        string? dll = files.Select(file => file.Item2)
+        string? dll = files.Select(file => file.Path)
             .Where(path => string.Equals(LastPart(path), dllFileName, StringComparison.OrdinalIgnoreCase))
             .OrderBy(path => path.Count(c => c == '/'))
             .FirstOrDefault();
@@ -71,7 +71,7 @@ public static class ZipPlan
         var placements = new List<PlacedFile>();
         // The match is ordinal, so it is case-sensitive. Files outside the root are skipped
         // silently rather than refused.
-        foreach ((ZipItem id, var path) in files.Where(file => file.Item2.StartsWith(root, StringComparison.Ordinal)))
+        foreach ((ZipItem item, var path) in files.Where(file => file.Path.StartsWith(root, StringComparison.Ordinal)))
         {
             var relative = path[root.Length..];
             // In a shared folder, files not named after the DLL are skipped, not refused. The
@@ -85,17 +85,17 @@ public static class ZipPlan
             string destination = Path.GetFullPath(Path.Combine(target, relative.Replace('/', Path.DirectorySeparatorChar)));
             if (!IsBelow(target, destination))
             {
-                return (null, "the zip has a file that would land outside the mod's folder: " + id.FullName);
+                return (null, "the zip has a file that would land outside the mod's folder: " + item.FullName);
             }
             if (HasBadName(relative))
             {
-                return (null, "the zip has a file name Windows would change or read differently: " + id.FullName);
+                return (null, "the zip has a file name Windows would change or read differently: " + item.FullName);
             }
             if (IsProgram(relative))
             {
-                return (null, "the zip holds a program file, which is never installed: " + id.FullName);
+                return (null, "the zip holds a program file, which is never installed: " + item.FullName);
             }
-            placements.Add(new(id.FullName, destination));
+            placements.Add(new(item.FullName, destination));
         }
         return (placements, null);
     }
