@@ -449,8 +449,8 @@ internal sealed partial class CodeScan
 
         // Sharing read, write and delete lets the open succeed while other handles hold the file.
         using var file = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read | FileShare.Write | FileShare.Delete);
-        CodeImage mapped = CodeImage.Read(new ReadOnlySpan<byte>(module.ToPointer(), 4096));
-        CodeImage on_disk = CodeImage.Read(ReadAt(file, 0, 4096));
+        CodeImage mapped = CodeImage.Read(new ReadOnlySpan<byte>(module.ToPointer(), CodeImage.HeaderBytes));
+        CodeImage on_disk = CodeImage.Read(ReadAt(file, 0, CodeImage.HeaderBytes));
 
         if (mapped == null || on_disk == null)
             return new ScanResult.Failed(NoScanReason.Unreadable, "could not read the headers of GameAssembly.dll, so the game's code is not checked");

@@ -61,7 +61,7 @@ internal static class DllScanner
         using var assembly = AssemblyDefinition.ReadAssembly(stream, read);
         ModuleDefinition module = assembly.MainModule;
 
-        var itemFiles = PluginFileReader.Read(assembly)
+        var pluginGuids = PluginFileReader.Read(assembly)
             .Select(plugin => plugin.Guid).ToList();
 
         var typeUses = module.GetTypeReferences()
@@ -80,10 +80,10 @@ internal static class DllScanner
             .Select(method => method.PInvokeInfo?.EntryPoint ?? method.Name)
             .ToList();
 
-        bool topLevel =
+        bool carriesProgram =
             module.Resources.OfType<EmbeddedResource>().Any(IsProgram);
-        return new DllScan.Read(itemFiles,
-            new DllFacts(typeUses, memberUses, dllCalls, topLevel));
+        return new DllScan.Read(pluginGuids,
+            new DllFacts(typeUses, memberUses, dllCalls, carriesProgram));
     }
 
     private static bool IsProgram(EmbeddedResource resource)

@@ -434,7 +434,7 @@ internal sealed class GameReferences : IDisposable
         }
 
         // Keeps the first target for each full type name plus member, in the order found.
-        return targets.GroupBy(target => ((MemberReference)target.Item1).FullName + "::" + target.Item2).Select(group => group.First());
+        return targets.GroupBy(target => target.Item1.FullName + "::" + target.Item2).Select(group => group.First());
     }
 
     /// <summary>

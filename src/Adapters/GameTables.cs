@@ -84,7 +84,7 @@ internal sealed class GameTables
       typeof(ConfigManager),
       nameof(ConfigManager.InitTowerWaveRewardTiers),
       Array.Empty<Type>(),
-      800,
+      HarmonyLib.Priority.First,
       null,
       nameof(AfterLoad),
       null,

@@ -53,7 +53,7 @@ internal sealed class LogWatch : ILogListener
             if ((eventArgs.Level & LogLevelFilter) == LogLevel.None)
                 return;
             // Fatal and Error map to Error, and Warning alone maps to Warning.
-            var level = ((int)eventArgs.Level & ((int)LogLevel.Fatal | (int)LogLevel.Error)) != 0
+            var level = (eventArgs.Level & (LogLevel.Fatal | LogLevel.Error)) != LogLevel.None
                 ? ProblemLevel.Error : ProblemLevel.Warning;
             // a count of the events still queued, kept with Interlocked since LogEvent runs on
             // whatever thread logged the line

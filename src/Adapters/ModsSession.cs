@@ -91,8 +91,8 @@ internal sealed class ModsSession
     /// <summary>
     /// float.MinValue so the first time comparison in RedrawForNewErrors always passes.
     /// </summary>
-    private float _errorsLookedAt = -3.4028235E+38f;
-    private float _errorsDrawnAt = -3.4028235E+38f;
+    private float _errorsLookedAt = float.MinValue;
+    private float _errorsDrawnAt = float.MinValue;
     /// <summary>
     /// The item tables are sent once per loaded page; Ready and NoScript reset this because a new
     /// page starts with none.
@@ -198,7 +198,7 @@ internal sealed class ModsSession
         var checkFinished = _checks.TakeFinished();
         var installFinished = _installer.TakeFinished();
         var nexusFinished = _nexus.TakeFinished();
-        var goalChecked = _fits.TakeFinished();
+        var fitChecked = _fits.TakeFinished();
         // Continue returns null while there is nothing new, so a non-null state means a step of
         // the table check just finished.
         var dataState = _tables.Continue();
@@ -208,10 +208,10 @@ internal sealed class ModsSession
         if (dataChecked) _reading = dataState;
         // Fit results give each mod's written fields, so a finished fit check sorts the last
         // reading again even when no new table data came.
-        if (dataChecked || goalChecked && _reading is not null) SortReading();
+        if (dataChecked || fitChecked && _reading is not null) SortReading();
         // When only the fit check finished, codeState is null and the existing Done result gets a
         // fresh list of changers.
-        if (codeChecked || goalChecked && _codeCheck is CodeCheck.Done) _codeCheck = WithChangers(codeState ?? _codeCheck);
+        if (codeChecked || fitChecked && _codeCheck is CodeCheck.Done) _codeCheck = WithChangers(codeState ?? _codeCheck);
         if (checkFinished) TellUpdatesOnce();
         if (installFinished) InstallFreshNeeds();
         // Nexus lookups begin only when they are waiting, the update index has settled and update
@@ -219,7 +219,7 @@ internal sealed class ModsSession
         if (_nexus.IsWaiting && _checks.IsIndexSettled && _isCheckingForUpdates()) AskNexus();
         // Any finished background step redraws the open page in full; the slower redraw for errors
         // alone runs only on frames without one.
-        if ((checkFinished || installFinished || nexusFinished || goalChecked || dataChecked || codeChecked) && _isOpen) _page.Run(PageScript.Refresh(Shown()));
+        if ((checkFinished || installFinished || nexusFinished || fitChecked || dataChecked || codeChecked) && _isOpen) _page.Run(PageScript.Refresh(Shown()));
         else RedrawForNewErrors(now);
         // While a key is being captured for a setting, that key must not also toggle or close the
         // page.
@@ -227,8 +227,8 @@ internal sealed class ModsSession
         // Hotkeys are ignored while the page keyboard is claimed and for two frames after typing
         // ends, so the key that ended typing does not also toggle the page.
         if (_keyboard.IsClaimed || frame <= _typingEndedAtFrame + FramesAfterTyping) return;
-        // A cast value of zero means no key is bound, which Hotkey.Fires receives as false.
-        if (Hotkey.Fires((int)_openKey() != 0, _isOpenKeyDown, IsTypingAnywhere))
+        // KeyCode.None means no key is bound, which Hotkey.Fires receives as false.
+        if (Hotkey.Fires(_openKey() != KeyCode.None, _isOpenKeyDown, IsTypingAnywhere))
             { Toggle(); return; }
         // Escape goes to the page script first; the session closes the page itself only when Run
         // returns false.
@@ -459,7 +459,7 @@ internal sealed class ModsSession
     private void AskNexus()
     {
         var index = _updates.Index;
-        var asked = _catalog.Mods().Where(mod => index.ModOf(mod.Guid) == null && mod.Guid != "com.dev.survivallog.modmanager").ToList();
+        var asked = _catalog.Mods().Where(mod => index.ModOf(mod.Guid) == null && mod.Guid != Plugin.Guid).ToList();
         var nexusIds = asked.Select(mod => index.NexusIdOf(mod.Guid)).ToList();
         // Nexus ids already covered by index entries, collected from entries that have one.
         var indexed = index.Mods.Select(mod => mod.NexusId).OfType<int>().ToHashSet();
@@ -696,7 +696,7 @@ internal sealed class ModsSession
         if (StopsWith(IsProfilesRead() ? null : ProfileNotes.NotRead)) return;
         if (StopsWith(ProfileShelf.FitsACode(profile) ? null : ProfileNotes.TooBig)) return;
         var isNew = SavedProfile(profile.Name) == null;
-        if (StopsWith(isNew && Profiles().Count >= 100 ? ProfileNotes.Full : null)) return;
+        if (StopsWith(isNew && Profiles().Count >= ProfileShelf.MaxProfiles ? ProfileNotes.Full : null)) return;
         if (StopsWith(WriteProfiles(ProfileShelf.Put(Profiles(), profile)))) return;
         // A pasted profile that was just saved now shows as saved, so Keep no longer applies to
         // it.
@@ -767,7 +767,7 @@ internal sealed class ModsSession
     {
         if (_profileShown is not (var profile, _)) return;
         var steps = ProfilePlan.For(profile, _catalog.Mods(), CanInstallFresh, guid => _updates.Index.NexusIdOf(guid));
-        int turnedOn = 0, installs = 0, settings = 0;
+        int switched = 0, installs = 0, settings = 0;
         var skipped = new List<string>();
         foreach (var step in steps)
         {
@@ -775,11 +775,11 @@ internal sealed class ModsSession
             {
                 case ProfileStep.TurnOn on:
                     if (_starts.IsHolding(on.Guid) || _catalog.Switch(on.Guid, true).IsWarning) skipped.Add(on.Name);
-                    else turnedOn++;
+                    else switched++;
                     break;
                 case ProfileStep.TurnOff off:
                     if (_starts.IsHolding(off.Guid) || _catalog.Switch(off.Guid, false).IsWarning) skipped.Add(off.Name);
-                    else turnedOn++;
+                    else switched++;
                     break;
                 case ProfileStep.Install install:
                     // Only installs that have not started or that failed are started again.
@@ -791,15 +791,15 @@ internal sealed class ModsSession
                     break;
                 case ProfileStep.Set set:
                     // Setting returns the setting itself, and a null result counts as skipped.
-                    var mod = _catalog.Setting(set.Id);
-                    var note = mod == null ? null : Apply(mod, set.To);
-                    if (mod == null || note is { IsWarning: true }) skipped.Add($"{set.ModName}: {set.Label}");
+                    var setting = _catalog.Setting(set.Id);
+                    var note = setting == null ? null : Apply(setting, set.To);
+                    if (setting == null || note is { IsWarning: true }) skipped.Add($"{set.ModName}: {set.Label}");
                     else settings++;
                     break;
             }
         }
-        _log($"used the profile {profile.Name}: {turnedOn} switches, {installs} installs, {settings} settings, {skipped.Count} failed");
-        _profileNote = ProfileNotes.Used(profile.Name, turnedOn, installs, settings, skipped);
+        _log($"used the profile {profile.Name}: {switched} switches, {installs} installs, {settings} settings, {skipped.Count} failed");
+        _profileNote = ProfileNotes.Used(profile.Name, switched, installs, settings, skipped);
         RefreshOpen();
     }
 
@@ -1206,8 +1206,7 @@ internal sealed class ModsSession
         {
             case WritePlan.Refuse refuse: return refuse.Note;
             case WritePlan.Write write:
-                var note = ConfigWriter.Write(_catalog, setting, write.Value, _log);
-                return note ?? write.Note;
+                return ConfigWriter.Write(_catalog, setting, write.Value, _log) ?? write.Note;
             default: throw new InvalidOperationException("unknown write plan");
         }
     }

@@ -20,7 +20,7 @@ using ModManager.Core;
 namespace ModManager.Adapters;
 
 /// <summary>
-/// The kept answers from Nexus Mods (§7): the mods of this game's page as GraphQL queries, and the files and the
+/// The kept answers from Nexus Mods: the mods of this game's page as GraphQL queries, and the files and the
 /// manifests of the mods changed here or probably shared. The asks run in the background, and the window must
 /// not wait.
 /// </summary>
@@ -108,7 +108,7 @@ internal sealed class NexusLookups
         _ = Check(_stop.Token, saved, ours, foreign, wanted);
     }
 
-    /// <summary>Turns the database off (§7.1): no more ask. The kept answers are kept, and nothing already read changes.</summary>
+    /// <summary>Turns the database off: no more ask. The kept answers are kept, and nothing already read changes.</summary>
     public void Stop()
     {
         // Cancelling makes pending requests end as unreachable and stops the check's closure from
@@ -214,7 +214,7 @@ internal sealed class NexusLookups
         // reported count of 130, page 0 gives 80, page 1 gives 50, and the loop ends at 130.
         for (var page = 0; page < 25; page++)
         {
-            var answer = await Post(NexusApi.ModsRequest(page * 80), stop).ConfigureAwait(false);
+            var answer = await Post(NexusApi.ModsRequest(page * NexusApi.PageSize), stop).ConfigureAwait(false);
             IReadOnlyList<NexusMod> read;
             int count;
             string problem;
@@ -236,7 +236,7 @@ internal sealed class NexusLookups
 
     /// <summary>
     /// Publishes the answer on the game's thread; whether the window is shown then is decided there, so a check
-    /// cancelled in the meantime publishes nothing (§4.4.4).
+    /// cancelled in the meantime publishes nothing.
     /// </summary>
     void Finish(CancellationToken stop, NexusCache cache, string line)
     {
@@ -258,7 +258,7 @@ internal sealed class NexusLookups
     }
 
     /// <summary>
-    /// A manifest ask has an answer that is kept regardless of its kind (§7.2): a manifest that does not exist
+    /// A manifest ask has an answer that is kept regardless of its kind: a manifest that does not exist
     /// becomes an empty list, so mods without one are not asked for every day. Only an unreachable link stays
     /// to be asked again later.
     /// </summary>

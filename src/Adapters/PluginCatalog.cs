@@ -191,12 +191,12 @@ internal sealed partial class PluginCatalog(
     // The images a mod's info names, read out of its own file once per mod this
     // session (ADR 0105). A mod with no such image shows its fallback instead.
     public IReadOnlyDictionary<string, string> Icons() => _icons ??=
-        Pictures("icon", info => info.Icon, 262144);
+        Pictures("icon", info => info.Icon, IconImage.MaxBytes);
 
     // The wide top picture (ADR 0106): the same reading as the icon, under its own
     // cap, so a picture too big to show is not shown at all (ADR 0105).
     public IReadOnlyDictionary<string, string> Banners() => _banners ??=
-        Pictures("banner", info => info.Banner, 524288);
+        Pictures("banner", info => info.Banner, IconImage.MaxBannerBytes);
 
     /// <summary>
     /// For each row that names a picture and has a start path, reads that embedded resource from
@@ -242,7 +242,7 @@ internal sealed partial class PluginCatalog(
 
     // The path the installer writes a mod's new release to. Null, with the reason, if its
     // plugin is not running from the plugins folder, where an update cannot be put in place.
-    public (string? Path, string? NotEnough) InstallPathOf(string guid)
+    public (string? Path, string? Reason) InstallPathOf(string guid)
     {
         // Only a plugin the chainloader knows has a location. An off row finds nothing here and is
         // refused.
@@ -513,9 +513,9 @@ internal sealed partial class PluginCatalog(
     // in the note.
     public ModNote EmptyTrash()
     {
-        (int emptied, int out_of, IReadOnlyList<string> refused) = trash.Empty();
+        (int emptied, int kept, IReadOnlyList<string> refused) = trash.Empty();
         // A warning whenever at least one trash item could not be deleted.
-        return new ModNote("", refused.Count > 0, TrashNotes.Emptied(emptied, out_of, refused));
+        return new ModNote("", refused.Count > 0, TrashNotes.Emptied(emptied, kept, refused));
     }
 
     // What was moved away by the launcher (ADR 0125).

@@ -414,7 +414,7 @@ internal static partial class TableMemory
     /// <summary>
     /// An object's address as a number.
     /// </summary>
-    private static ulong AddressOf(IntPtr value) => (ulong)(nint)value;
+    private static ulong AddressOf(IntPtr value) => (ulong)value;
 
     /// <summary>
     /// A zero class gives a zero field without a runtime call, so lookup chains fail quietly.

@@ -79,9 +79,7 @@ internal sealed class UpdateChecks
         _saved = saved;
         _savedIndex = savedIndex;
         _log = log;
-        var client = new HttpClient(new WebBase(webBase));
-        client.Timeout = Timeout;
-        _client = client;
+        _client = new HttpClient(new WebBase(webBase)) { Timeout = Timeout };
         _client.DefaultRequestHeaders.UserAgent.ParseAdd(userAgent);
     }
 
@@ -216,17 +214,16 @@ internal sealed class UpdateChecks
     /// <returns><see langword="true" />, wenn ein Befund angekommen war.</returns>
     public bool TakeFinished()
     {
-        // Despite its name, this is a flag that turns true once any closure has run.
-        var count = false;
+        var hasTakenAny = false;
         while (_finished.TryDequeue(out var record))
         {
             // Each closure mutates the book and the flags on this thread. If this method is not
             // called regularly, no result ever appears. If a closure throws, the exception leaves
             // this method and later closures stay queued.
             record();
-            count = true;
+            hasTakenAny = true;
         }
-        return count;
+        return hasTakenAny;
     }
 
     private async Task Check(int run, string repository)

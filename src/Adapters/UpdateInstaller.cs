@@ -116,8 +116,7 @@ internal sealed class UpdateInstaller
     {
         // Installing, Installed and Refused stop any further Start for the mod. Failed,
         // NeedsApproval and None let a new attempt run.
-        var wasAlready = _book.InstallOf(mod.Guid);
-        if (wasAlready is InstallState.Installing or InstallState.Installed or InstallState.Refused)
+        if (_book.InstallOf(mod.Guid) is InstallState.Installing or InstallState.Installed or InstallState.Refused)
         {
             return;
         }
@@ -197,8 +196,7 @@ internal sealed class UpdateInstaller
     public void StartNew(FreshTarget target, string pluginsFolder)
     {
         // The same guard as in Start, without the rollback check.
-        var wasAlready = _book.InstallOf(target.Guid);
-        if (wasAlready is InstallState.Installing or InstallState.Installed or InstallState.Refused)
+        if (_book.InstallOf(target.Guid) is InstallState.Installing or InstallState.Installed or InstallState.Refused)
         {
             return;
         }
@@ -465,9 +463,9 @@ internal sealed class UpdateInstaller
             // The mod's DLL path is made full and compared without regard to case against each
             // planned target, to find the file that holds the mod's code.
             var modDll = Path.GetFullPath(Path.Combine(pluginsFolder, target.Dll));
-            var intoNewFiles = files.FirstOrDefault(file =>
+            var modFile = files.FirstOrDefault(file =>
                 string.Equals(file.Target, modDll, StringComparison.OrdinalIgnoreCase));
-            if (intoNewFiles is null)
+            if (modFile is null)
             {
                 return (new InstallState.Refused($"the zip does not hold {target.Dll}"), null);
             }
@@ -484,15 +482,15 @@ internal sealed class UpdateInstaller
                 file => zip.Entries.First(entry => entry.FullName == file.EntryName));
             // Only the mod's own DLL is unpacked into memory here, where it is hashed, judged and
             // read for its needs; the other files are extracted straight to disk below.
-            var intoANewFile = Unpack(entryOf[intoNewFiles.Target]);
+            var modDllBytes = Unpack(entryOf[modFile.Target]);
             // A wiki copy names its DLL's hash, and a DLL that differs
             // from it is refused.
-            var withTheWikiRelease = target.WikiCopy?.DllSha256;
+            var wikiDllSha256 = target.WikiCopy?.DllSha256;
             // Without a wiki copy there is no hash to check, and a GitHub download goes straight
             // on to the code review.
-            if (withTheWikiRelease is not null
-                && !string.Equals(Sha256Text.Of(intoANewFile),
-                    withTheWikiRelease, StringComparison.OrdinalIgnoreCase))
+            if (wikiDllSha256 is not null
+                && !string.Equals(Sha256Text.Of(modDllBytes),
+                    wikiDllSha256, StringComparison.OrdinalIgnoreCase))
             {
                 return (new InstallState.Refused(
                     "its DLL is not the one the wiki's index names"), null);
@@ -500,8 +498,8 @@ internal sealed class UpdateInstaller
             // An approved download skips Browse.Judge. Otherwise only the mod's DLL is judged
             // here, whereas Review in Place scans every DLL in the zip.
             var verdict = isApproved
-                ? (UpdateVerdict)new UpdateVerdict.Clear()
-                : Browse.Judge(target.Guid, DllScanner.Bytes(intoANewFile), download.IsWikiRelease);
+                ? new UpdateVerdict.Clear()
+                : Browse.Judge(target.Guid, DllScanner.Bytes(modDllBytes), download.IsWikiRelease);
             switch (verdict)
             {
                 case UpdateVerdict.Rejected rejection:
@@ -552,7 +550,7 @@ internal sealed class UpdateInstaller
             }
             // The record lists exactly the files written, and UndoNew later deletes these.
             return (new InstallState.Installed(download.Tag),
-                    new FreshInstall(placed, NeedsOf(intoANewFile)));
+                    new FreshInstall(placed, NeedsOf(modDllBytes)));
         }
     }
 
@@ -616,15 +614,15 @@ internal sealed class UpdateInstaller
         // Rollback.OnDisk works out which version's files are on disk now from the install state,
         // any earlier rollback and the loaded version. The shelf folders for that version and for
         // the chosen one are the two sides of the swap.
-        var dll = Rollback.OnDisk(_book.InstallOf(mod.Guid), mod.Rollback, mod.Version);
+        var onDisk = Rollback.OnDisk(_book.InstallOf(mod.Guid), mod.Rollback, mod.Version);
         var backup = _shelf.FolderOf(mod.Guid, version);
-        var installed = _shelf.FolderOf(mod.Guid, dll);
+        var installed = _shelf.FolderOf(mod.Guid, onDisk);
         // RollbackPlan pairs the backup's files with those installed for the version on disk, or
         // gives the reason it cannot.
         var (planned, reason) = RollbackPlan.For(
             Path.GetDirectoryName(dllPath) ?? ".", Path.GetFileName(dllPath),
             backup, _shelf.FilesIn(backup),
-            _shelf.InstalledFiles(mod.Guid, dll), installed);
+            _shelf.InstalledFiles(mod.Guid, onDisk), installed);
         var outcome = planned is null
             ? new RollbackState.Failed(version, reason ?? "there is nothing to roll back")
             : ModManager.Core.FileSwap.Restore(
@@ -810,7 +808,7 @@ internal sealed class UpdateInstaller
             // A downloaded file's code is checked, and the one a
             // checker named makes it wait for the player before it
             // is written.
-            var verdict = isApproved ? (UpdateVerdict)new UpdateVerdict.Clear()
+            var verdict = isApproved ? new UpdateVerdict.Clear()
                                      : Review(mod.Guid, files, entryOf, dllPath, download.IsWikiRelease);
             // Clear and any other verdict fall through to writing the files.
             switch (verdict)
@@ -939,7 +937,7 @@ internal sealed class UpdateInstaller
         {
             // hop runs from 0 to 5, so at most six requests are made: the first one and up to five
             // redirects. After that the loop gives up.
-            for (var hop = 0; hop <= 5; hop++)
+            for (var hop = 0; hop <= DownloadAddress.MaxHops; hop++)
             {
                 using var response = await _client.GetAsync(uri).ConfigureAwait(false);
                 var status = (int)response.StatusCode;
