@@ -14,6 +14,9 @@ Public Class mainform
 
         ' configServerPath must already end in "\" for this path to form.
         Dim mdInfo As New DirectoryInfo(My.Settings.configServerPath & "user\mods\")
+        If Not mdInfo.Exists Then
+            Exit Function
+        End If
         Dim mdInstalled() As DirectoryInfo = mdInfo.GetDirectories
         For intCount As Integer = 0 To mdInstalled.Length - 1
             Dim installedModName As New Label
@@ -211,7 +214,7 @@ Public Class mainform
             ' Backups are placed inside the mods folder with a "BACKUP-" prefix, so they appear in
             ' the list and the delete action can recognise them.
             Dim backupLoc As String = String.Format("{0}user\mods\BACKUP-{1}", My.Settings.configServerPath, hoveredItem)
-            My.Computer.FileSystem.CopyDirectory(currentLoc, backupLoc)
+            My.Computer.FileSystem.CopyDirectory(currentLoc, backupLoc, True)
             MsgBox(String.Format("Made a backup of {0}!", hoveredItem))
             CreateList()
             Process.Start("explorer.exe", Path.GetFullPath(backupLoc))

@@ -98,6 +98,9 @@ Public Class MainFormTests
         My.MySettings.Default.configServerName = ""
         Start()
         Assert.Empty(Listed())
+        ' A folder without user\mods lists nothing.
+        Answering(Sub() Handle("btnBrowseServer_Click"), root)
+        Assert.Empty(Listed())
         Answering(Sub() Handle("btnBrowseServer_Click"), server)
         Assert.Equal(server & "\", form.Text)
         Assert.Equal("srv", My.MySettings.Default.configServerName)
@@ -152,6 +155,11 @@ Public Class MainFormTests
         Assert.Equal("map", File.ReadAllText(Path.Combine(mods, "BACKUP-MapPack-1.2.3", "map.txt")))
         Assert.Contains("BACKUP-MapPack-1.2.3", Listed())
         Assert.Equal(Path.Combine(mods, "BACKUP-MapPack-1.2.3"), Opened())
+        ' A second backup of the same mod replaces the first.
+        File.WriteAllText(Path.Combine(mods, "MapPack-1.2.3", "map.txt"), "map 2")
+        Handle("Hoverme", Lbl("MapPack-1.2.3"))
+        Answering(Sub() Handle("btnCreateLocalBackup_Click"), DialogResult.Yes, DialogResult.OK)
+        Assert.Equal("map 2", File.ReadAllText(Path.Combine(mods, "BACKUP-MapPack-1.2.3", "map.txt")))
     End Sub
 
     <Fact>
