@@ -72,9 +72,10 @@ Friend Class clsB4ME
         End If
 
         aModPath = modRegistry.RegKey("HKEY_CURRENT_USER\\Software\ExampleVendor\B4ME_ModManager", "ModPath")
-        ' The fallback folder is only held in memory. It isn't written to the registry and isn't
-        ' checked for existence.
+        ' The fallback folder is only held in memory. It isn't written to the registry, and it is
+        ' created when missing.
         If aModPath = "" Or Not System.IO.Directory.Exists(aModPath) Then aModPath = System.Windows.Forms.Application.StartupPath & "\mods"
+        If Not System.IO.Directory.Exists(aModPath) Then System.IO.Directory.CreateDirectory(aModPath)
     End Sub
 
     ''' <summary>
