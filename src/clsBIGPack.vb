@@ -95,6 +95,14 @@ Friend Class clsBIGPack
         Dim np As Integer = -1
         Dim f() As String = System.IO.Directory.GetFiles(BigFileFolder, "*.big")
         Dim g As String
+        ' The VFS is cleared here only when it holds archives from another folder.
+        Dim folderFull As String = System.IO.Path.GetFullPath(BigFileFolder).TrimEnd(System.IO.Path.DirectorySeparatorChar)
+        For Each lf As StringClass In LoadedFiles
+            If Not String.Equals(System.IO.Path.GetFullPath(System.IO.Path.GetDirectoryName(lf.Value)).TrimEnd(System.IO.Path.DirectorySeparatorChar), folderFull, StringComparison.OrdinalIgnoreCase) Then
+                ClearVFS()
+                Exit For
+            End If
+        Next
         ' Guesses come first, by GuessNr. Once GuessBigFile returns "", every archive in the
         ' folder is tried in turn. The loop ends through Exit Do when both are exhausted.
         Do
@@ -108,9 +116,8 @@ Friend Class clsBIGPack
                 g = BigFileFolder & "\" & g
             End If
 
-            ' Archives already loaded, including ones from earlier calls, are skipped cheaply, and
-            ' the VFS is never cleared here. A guessed archive that doesn't exist simply adds
-            ' nothing.
+            ' Archives already loaded from this folder, including ones from earlier calls, are
+            ' skipped cheaply. A guessed archive that doesn't exist simply adds nothing.
             LoadBIGtoVFS(g)
             Dim vf As clsVFS.clsVFSFile = VFS.OpenFile(Filename)
             If Not vf Is Nothing Then
@@ -166,7 +173,7 @@ Friend Class clsBIGPack
     Public Function UnpackBIG(ByVal Filename As String, Optional ByVal Overwrite As Boolean = True, Optional ByVal TargetFolder As String = "") As Boolean
         If Not System.IO.File.Exists(Filename) Then Return False
         Dim EntryPath As String
-        If TargetFolder = "" Then TargetFolder = getPathname(Filename, False)
+        If TargetFolder = "" Then TargetFolder = System.IO.Path.Combine(getPathname(Filename, False), getFilename(Filename, False))
 
         Dim f As Integer
         f = OpenFileForRead(Filename, False)
