@@ -59,7 +59,18 @@ Friend Class clsINIFile
             Try
                 If Block = "" Then Block = DefaultBlock
                 If VarExists(Block, Name) Then
-                    Blocks(Block).Variables(Name).Value = value
+                    Dim aV As aVar = Blocks(Block).Variables(Name)
+                    Dim i As Integer = 1
+                    aV.Value = value
+                    Do Until Not Blocks(Block).Variables(i).isComment AndAlso Blocks(Block).Variables(i).Name.ToLower = Name.ToLower
+                        i = i + 1
+                    Loop
+                    Blocks(Block).Variables.Remove(i)
+                    If i > Blocks(Block).Variables.Count Then
+                        Blocks(Block).Variables.Add(aV, aV.Name)
+                    Else
+                        Blocks(Block).Variables.Add(aV, aV.Name, i)
+                    End If
                 Else
                     ' Only new settings go through AddVariable, which trims the value. An existing
                     ' setting keeps the value exactly as given.
@@ -112,6 +123,7 @@ Friend Class clsINIFile
         If Not System.IO.File.Exists(Filename) Then Exit Sub
         theReader = System.IO.File.OpenText(Filename)
         FromReader(theReader)
+        ActFilename = Filename
 
         theReader.Close()
     End Sub
@@ -312,6 +324,7 @@ Friend Class clsINIFile
             ' 1, a key converting to 3 lands in slot 2. Gaps stay Nothing, and a later key with
             ' the same slot overwrites the earlier one.
             index = String2Integer(aStr, 0) - ListStart
+            If index < 0 Then Continue For
             If UBound(aResult) < index Then ReDim Preserve aResult(index)
             aResult(index) = Variable(BlockName, aStr)
         Next
