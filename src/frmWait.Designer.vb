@@ -64,7 +64,7 @@ Partial Class frmWait
         'frmWait
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
-        Me.ClientSize = New System.Drawing.Size(272, 48)
+        Me.ClientSize = New System.Drawing.Size(272, 72)
         Me.ControlBox = False
         Me.Controls.Add(Me.lblDynamic)
         Me.Controls.Add(Me.Label1)
