@@ -14,6 +14,7 @@ Friend Module modRegistry
             RegKey = ""
             If regkeytmp IsNot Nothing Then
                 RegKey = CStr(regkeytmp.GetValue(RegValue))
+                regkeytmp.Close()
             End If
             If RegKey Is Nothing Then RegKey = ""
         End Get
@@ -21,6 +22,7 @@ Friend Module modRegistry
             Dim regkeytmp As RegistryKey = OpenRegKey(RegPath)
             If regkeytmp IsNot Nothing Then
                 regkeytmp.SetValue(RegValue, Value)
+                regkeytmp.Close()
             End If
         End Set
     End Property
@@ -39,7 +41,8 @@ Friend Module modRegistry
     Friend Sub DeleteRegKey(ByVal RegPath As String, ByVal RegValue As String)
         Dim regkeytmp As RegistryKey = OpenRegKey(RegPath)
         If regkeytmp IsNot Nothing Then
-            regkeytmp.DeleteValue(RegValue)
+            regkeytmp.DeleteValue(RegValue, False)
+            regkeytmp.Close()
         End If
     End Sub
 
@@ -49,6 +52,7 @@ Friend Module modRegistry
         Dim SubKeyName As String, SubkeyPath As String
 
         If regkeytmp Is Nothing Then Exit Sub
+        regkeytmp.Close()
 
         ' Trailing backslashes are trimmed so "HKCU\Software\App\" splits into parent
         ' "HKCU\Software" and key name "App".
@@ -63,9 +67,10 @@ Friend Module modRegistry
             SubkeyPath = SubkeyPath.Substring(0, SubkeyPath.Length - 1)
         End While
 
-        Dim regkeytmp2 As RegistryKey = OpenRegKey(SubkeyPath)
+        Dim regkeytmp2 As RegistryKey = OpenRegKey(SubkeyPath & "\")
         If regkeytmp2 IsNot Nothing Then
             regkeytmp2.DeleteSubKeyTree(SubKeyName)
+            regkeytmp2.Close()
         End If
     End Sub
 
@@ -91,7 +96,7 @@ Friend Module modRegistry
                 ' A missing key is created only when write access was asked for, so reads never
                 ' create keys.
                 If OpenRegKey Is Nothing And Writable = True Then OpenRegKey = Registry.LocalMachine.CreateSubKey(RegPath)
-            Case "HKUS", "HKEY_USER"
+            Case "HKUS", "HKEY_USER", "HKEY_USERS"
                 OpenRegKey = Registry.Users.OpenSubKey(RegPath, Writable)
                 If OpenRegKey Is Nothing And Writable = True Then OpenRegKey = Registry.Users.CreateSubKey(RegPath)
             Case "HKCU", "HKEY_CURRENT_USER"
@@ -108,7 +113,10 @@ Friend Module modRegistry
 
     Friend Function RegKeyExists(ByVal RegPath As String) As Boolean
         ' The read-only open means checking never creates the key.
-        Return OpenRegKey(RegPath, False) IsNot Nothing
+        Dim regkeytmp As RegistryKey = OpenRegKey(RegPath, False)
+        If regkeytmp Is Nothing Then Return False
+        regkeytmp.Close()
+        Return True
     End Function
 
 End Module
