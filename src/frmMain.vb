@@ -301,6 +301,7 @@ DisableGUI:
 
     Private Sub lstMods_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstMods.SelectedIndexChanged
         Dim theMod As clsB4meMod = lstMods.SelectedItem
+        If theMod Is Nothing Then Exit Sub
         lblModName.Text = theMod.Name
         lblModAuthor.Text = theMod.Author
         lblModDesc.Text = theMod.Description
@@ -380,7 +381,7 @@ DisableGUI:
     End Sub
 
     Private Sub mnuRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuRefresh.Click
-        ReloadMods()
+        CheckValidity()
     End Sub
 End Class
 End Namespace
