@@ -106,7 +106,10 @@ exit_:
             Length = Length - ActOffset
             ISNULL = True
         End If
-        If Length = 0 Then Return ""
+        If Length = 0 Then
+            If ISNULL Then ActOffset += 1
+            Return ""
+        End If
         ' FileGet fills as many characters as the string already holds, so a buffer of Length
         ' spaces sets how much is read.
         Dim aWert As String = Space(Length)
@@ -218,7 +221,7 @@ exit_:
         Dim Erg As Integer = -1
         Do
             ' The searched range must be sorted ascending, or BinarySearch may miss matches.
-            Start = Array.BinarySearch(ByteArray, Start, UBound(ByteArray) - Start + 1, Asc(Mid(FindValue, 1, 1)))
+            Start = Array.BinarySearch(ByteArray, Start, UBound(ByteArray) - Start + 1, CByte(Asc(Mid(FindValue, 1, 1))))
             If Start >= 0 Then
                 If getString(ByteArray, Start, Len(FindValue)) = FindValue Then
                     Erg = Start
@@ -423,6 +426,8 @@ exit_:
         If Not Directory.Exists(SrcPath) Then Return False
         If Directory.Exists(TrgPath) AndAlso Not Overwrite Then Return False
         Try
+            ' Directory.Move will not replace an existing folder, so the target is removed first.
+            If Directory.Exists(TrgPath) Then Directory.Delete(TrgPath, True)
             Directory.Move(SrcPath, TrgPath)
             Return True
         Catch
@@ -701,7 +706,7 @@ exit_:
             ' getFilename on a folder path yields its last segment, used here as the subfolder
             ' name.
             Dim TrgDir As String = TargetDir & "\" & getFilename(SubDir)
-            CopyDirectory(SubDir, TrgDir)
+            CopyDirectory(SubDir, TrgDir, Overwrite)
         Next
 
         For Each SrcFile As String In Directory.GetFiles(SourceDir)
