@@ -229,12 +229,14 @@ namespace ModManager
 						case ModContentType.Face:
 							finalPath = EnsureFolderExists("faces") + "\\" + fileNameNoExtension;
 							if (!Directory.Exists(finalPath)) { Directory.CreateDirectory(finalPath); }
+							if (File.Exists(finalPath + fileName)) { MessageBox.Show("Error! " + finalPath + fileName + " already exists."); continue; }
 							File.Copy(originalPath, finalPath + fileName);
 							RefreshTreeView();
 							continue;
 						case ModContentType.Skin:
 							finalPath = EnsureFolderExists("skins") + "\\" + fileNameNoExtension;
 							if (!Directory.Exists(finalPath)) { Directory.CreateDirectory(finalPath); }
+							if (File.Exists(finalPath + fileName)) { MessageBox.Show("Error! " + finalPath + fileName + " already exists."); continue; }
 							CreateNewSkinFromFile(finalPath, fileNameNoExtension, finalPath + fileName, originalPath);
 							RefreshTreeView();
 							continue;

@@ -255,6 +255,8 @@ public class WorkshopTests : IDisposable
 		}
 		if (menuItem == "Add Skin")
 			Assert.Equal("a", WorkshopUploader.LoadConfigFromFile(Path.Combine(mod, "skins/a/a.json")).GetString("texture", null));
+		// A file added again is refused with a message, as the other assets are.
+		Assert.Contains("already exists", Answering(() => MenuClick(Tree.Nodes[0], "Add", menuItem), (object)new[] { chosen[0] }).Single());
 	}
 
 	[Theory]
